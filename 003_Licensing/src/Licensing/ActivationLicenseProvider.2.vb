@@ -6,13 +6,6 @@ Namespace Licensing
 Partial Friend Class ActivationLicenseProvider
     Inherits System.ComponentModel.LicenseProvider
 
-    ''' <summary>
-    ''' Desired-access masks for CreateFile: BitFlag31 is the Win32 GENERIC_READ bit and BitFlag30
-    ''' the GENERIC_WRITE bit.
-    ''' </summary>
-    Private Const BitFlag30 As UInteger = &H40000000UI
-    Private Const BitFlag31 As UInteger = &H80000000UI
-
     Private _revision As UInteger = 1UI
 
     ''' <summary>

@@ -299,7 +299,7 @@ Namespace Licensing
       Friend CheckSeats As Boolean
       Friend CheckTrial As Boolean = True
       Friend CheckSignature As Boolean
-      Friend CheckUpdates As Boolean
+      Friend CheckFeatures As Boolean
       Friend AllowOffline As Boolean = True
       Friend CheckRegion As Boolean
       Friend CheckLocale As Boolean
@@ -307,7 +307,7 @@ Namespace Licensing
       Friend Edition As String = ""
       Friend AllowGrace As Boolean = True
       Friend CheckPlan As Boolean
-      Friend CheckService As Boolean
+      Friend CheckUsers As Boolean
       Friend DefaultRegion As String = "01.01.1707"
       Friend CheckTamper As Boolean
       Friend GraceDays As Integer = 28
@@ -316,7 +316,7 @@ Namespace Licensing
       Friend RetryDelay As Integer
       Friend CheckCustomer As Boolean
       Friend CheckEmail As Boolean
-      Friend ReminderDays As Integer = 31
+      Friend MaxUsers As Integer = 31
       Friend CheckTrialStart As Boolean
       Friend NextCheck As Date = DateTime.Now.AddDays(1)
       Friend CheckIssued As Boolean
@@ -327,12 +327,12 @@ Namespace Licensing
       Friend Timeout As Integer = 60
       Friend CheckTimeout As Boolean
       Friend MinVersion As Integer = 1
-      Friend CheckInterval As Boolean
+      Friend QuietMode As Boolean
       Friend LogEnabled As Boolean = True
       Friend CheckReplay As Boolean = True
       Friend CheckClock As Boolean = True
       Friend CheckDebugger As Boolean = True
-      Friend CheckEnvironment As Boolean = True
+      Friend CheckVirtualMachine As Boolean = True
       Friend CheckProxy As Boolean = True
       Friend CheckHardware As Boolean = True
       Friend CheckNetwork As Boolean = True
@@ -354,7 +354,7 @@ Namespace Licensing
       Friend PublicKey As String = "HzxiT~CVX~{Shp80n*Z=MC27!0uH7KA5@y3B+kX4b*7Xrnj]hw(*#C*a>#L@Vezxv)l+2HD"
       Friend SecretSalt As String = "Sv<kYU^RN!mmbPB!0B2{o}>l#!:L%uJ6.)9@?96A|hrr?<Iyh&eGpx]-LUb:%n;}O}_;ue6k_0"
       Friend CipherIv As String = "ngojL?=ty>LP(exxv|~7>--Y1>n8B!ipx)W?Mpfhu1$OZ+}JNImjLI$_=u!zk3Q,WwLbU(tWH!7d7A"
-      Friend ValidationKey As String = "H?FMRqlAlYPy3>|K5gIfmLg(j)2ra3ZzrGjtco{xee#E{Tdious@4pAB@Sf(e!FL;#vS0Sk=_fhZ<V"
+      Friend CipherKey As String = "H?FMRqlAlYPy3>|K5gIfmLg(j)2ra3ZzrGjtco{xee#E{Tdious@4pAB@Sf(e!FL;#vS0Sk=_fhZ<V"
 
       Friend HashAlgorithm As String = "3U6vH>qlN?)k?y:aW*@--Eri iDq4ZxxFkyttd `ep (B== %uzN?3}#NTT>]1w[@<$9GJ\w!1w9P&h#"
 
