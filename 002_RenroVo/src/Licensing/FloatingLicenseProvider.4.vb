@@ -6,9 +6,6 @@ Namespace Licensing
 Partial Friend Class FloatingLicenseProvider
     Inherits LicenseProvider
 
-    Private Const BitThirty As UInteger = &H40000000UI
-    Private Const GenericRead As UInteger = &H80000000UI
-
     Private Shared _macIdentifiers As Hashtable
 
     Friend Shared Function VerifySignature(ByVal keyParams As RsaKeyParams, ByVal data As Byte(), ByVal signature As Byte()) As Boolean
@@ -656,12 +653,6 @@ Partial Friend Class FloatingLicenseProvider
 
 
     Private _bitMask As UInteger = 1
-
-#End Region
-#Region "Constructor"
-
-    Public Sub New()
-    End Sub
 
 #End Region
 #Region "Methods/Functions"

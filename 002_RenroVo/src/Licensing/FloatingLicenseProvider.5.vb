@@ -2,6 +2,8 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Runtime.CompilerServices
 Imports System.Security.Cryptography
+Imports ResourceTokens
+Imports StringResources
 
 Namespace Licensing
     Partial Friend Class FloatingLicenseProvider
@@ -9,7 +11,7 @@ Namespace Licensing
 
         Partial Friend Class LicenseCheckRequest
 
-            Friend Shared LicenseKey As RsaKeyParams
+            Friend Shared SigningKey As RsaKeyParams
 
             ' Decrypts the embedded RSA key on first use and verifies the signature of the license data.
             <MethodImpl(MethodImplOptions.NoInlining)>
@@ -17,7 +19,7 @@ Namespace Licensing
                 Try
                     Try
                         ' The key is built once and cached in the shared field.
-                        If Not (LicenseKey Is Nothing) Then
+                        If Not (SigningKey Is Nothing) Then
                         Else
                             Dim reader As BinaryReader = New BinaryReader(Type.GetTypeFromHandle(TokenResolver.ResolveTypeHandle(33554463)).Assembly.GetManifestResourceStream(StringTable.GetString(80332)))
                             reader.BaseStream.Position = 0
@@ -38,22 +40,22 @@ Namespace Licensing
                             buffer.Close()
                             cryptoStream.Close()
                             reader.Close()
-                            LicenseKey = New RsaKeyParams(1024)
+                            SigningKey = New RsaKeyParams(1024)
                             ' Values are read in stored order: modulus, exponent, then the
                             ' optional private parts.
                             Dim position As Integer = 0
-                            LicenseKey.Modulus = New BigIntegerValue(ReadByteArrayValue(position, keyData))
-                            LicenseKey.Exponent = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                            SigningKey.Modulus = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                            SigningKey.Exponent = New BigIntegerValue(ReadByteArrayValue(position, keyData))
 
                             ' Private parts are read only when at least two bytes remain after the
                             ' exponent.
                             If (position < keyData.Length - 1) Then
-                                LicenseKey.D = New BigIntegerValue(ReadByteArrayValue(position, keyData))
-                                LicenseKey.P = New BigIntegerValue(ReadByteArrayValue(position, keyData))
-                                LicenseKey.Q = New BigIntegerValue(ReadByteArrayValue(position, keyData))
-                                LicenseKey.DP = New BigIntegerValue(ReadByteArrayValue(position, keyData))
-                                LicenseKey.DQ = New BigIntegerValue(ReadByteArrayValue(position, keyData))
-                                LicenseKey.InverseQ = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                                SigningKey.D = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                                SigningKey.P = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                                SigningKey.Q = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                                SigningKey.DP = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                                SigningKey.DQ = New BigIntegerValue(ReadByteArrayValue(position, keyData))
+                                SigningKey.InverseQ = New BigIntegerValue(ReadByteArrayValue(position, keyData))
                             End If
                         End If
                     Catch
@@ -74,7 +76,7 @@ Namespace Licensing
                     Dim data As Byte() = licenseReader.ReadBytes(CInt(licenseStream.Length - 4 - signature.Length))
                     licenseReader.Close()
 
-                    If (VerifySignature(LicenseKey, data, signature)) Then
+                    If (FloatingLicenseProvider.VerifySignature(SigningKey, data, signature)) Then
                         Return True
                     End If
 

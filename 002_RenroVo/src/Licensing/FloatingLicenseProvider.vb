@@ -204,7 +204,7 @@ Namespace Licensing
 			_adapterSerialLoaded = False
 			_countryCode = ""
 			_isCountryLocked = False
-			_networkIdentifiers = New Hashtable
+			_macIdentifiers = New Hashtable
 			_regionCode = ""
 			_isRegionSet = False
 			_currencyCode = ""

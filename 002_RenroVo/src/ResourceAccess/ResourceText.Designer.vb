@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Namespace ResourceAccess
+Namespace My.Resources
     
     '''<summary>
     '''  A strongly-typed resource class, for looking up localized strings, etc.
@@ -41,6 +41,33 @@ Namespace ResourceAccess
             Set(ByVal value As Global.System.Globalization.CultureInfo)
                 resourceCulture = value
             End Set
+        End Property
+
+        '''<summary>
+        '''  Looks up the string SelectProductsByBrandGroup: the products whose SKU is @brandGroup.
+        '''</summary>
+        Friend ReadOnly Property SelectProductsByBrandGroup() As String
+            Get
+                Return ResourceManager.GetString("SelectProductsByBrandGroup", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up the string SelectProductsByBrandFamily: the products whose GTIN is @brandFamilyId.
+        '''</summary>
+        Friend ReadOnly Property SelectProductsByBrandFamily() As String
+            Get
+                Return ResourceManager.GetString("SelectProductsByBrandFamily", resourceCulture)
+            End Get
+        End Property
+
+        '''<summary>
+        '''  Looks up the string GtProductsServiceErrorExecutingSql: the log line for a failed product query; {0} is the message.
+        '''</summary>
+        Friend ReadOnly Property GtProductsServiceErrorExecutingSql() As String
+            Get
+                Return ResourceManager.GetString("GtProductsServiceErrorExecutingSql", resourceCulture)
+            End Get
         End Property
     End Module
 End Namespace

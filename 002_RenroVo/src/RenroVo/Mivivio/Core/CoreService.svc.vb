@@ -227,7 +227,7 @@ Partial Public Class RenroVoCoreService
                         If bOK = True Then
                             retval.ClearError()
                             AppLogger.LogMsg(LogLevel.Debug, "InternalProduct_Update() Calling Update Function...")
-                            bOK = TrySaveProduct(tSQLCommand, Prod, sErrMsg)
+                            bOK = TryUpdateProduct(tSQLCommand, Prod, sErrMsg)
                         End If
                         If bOK = True Then
                             Try

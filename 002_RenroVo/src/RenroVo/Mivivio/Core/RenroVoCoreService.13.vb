@@ -508,9 +508,9 @@ Namespace RenroVo.Mivivio.Core
             ' The status record is picked by the connection's database name. A connection to any
             ' other database updates neither status and raises no state event.
             Select Case connection.Database
-                Case App.Configuration.SQLRenroVoDataSource
+                Case App.Configuration.SQLRenroVoInitialCatalog
                     SetServiceStatus(RenroVoStatus, bConnection, response)
-                Case App.Configuration.SQLCustomerDataSource
+                Case App.Configuration.SQLCustomerInitialCatalog
                     SetServiceStatus(CustomerStatus, bConnection, response)
             End Select
 

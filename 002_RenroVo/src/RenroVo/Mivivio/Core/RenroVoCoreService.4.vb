@@ -94,7 +94,7 @@ Partial Public Class RenroVoCoreService
                     ' The status is not written here. ClientStatusUpdated handlers receive it, and
                     ' success is reported before they run.
                     Response.ClearError()
-                    RaiseEvent ClientStatusUpdated(c, Status)
+                    RaiseEvent ClientStatusUpdate(c, Status)
                 End If
             Else
                 Response.SetError(ErrorCode.DatabaseError, GetString(3008))
@@ -294,108 +294,6 @@ Partial Public Class RenroVoCoreService
         Catch ex As Exception
             Result = False
             LogMsg(LogLevel.Error, GetString(14302), ex.Message)
-        End Try
-
-        Return Result
-    End Function
-
-    ''' <summary>
-    ''' Cmd is reused across calls, so its parameters are cleared first. Its connection is closed on
-    ''' return whether or not the insert succeeded.
-    ''' </summary>
-    Private Function InsertObservation(ByVal Cmd As SqlCommand, ByVal Obs As Observation, ByVal ErrMsg As String) As Boolean
-        Dim Result As Boolean = False
-
-        Try
-            LogMsg(LogLevel.Information, GetString(14414))
-            Cmd.Parameters.Clear()
-            Cmd.CommandText = GetString(14574)
-            Dim g As RenleTro.RFID.EPCglobal.TDS.SGTIN96 = Nothing
-            Dim t As Tag96SGTIN = Nothing
-
-            ' A tag that cannot be decoded is logged rather than thrown. g and t stay Nothing, and
-            ' the insert goes ahead with NULL product fields.
-            Try
-                g = Obs.SGTIN96Tag
-                t = New Tag96SGTIN(g)
-            Catch ex As Exception
-                LogMsg(LogLevel.Error, GetString(15590), ex.Message)
-            End Try
-
-            ' If the Tag96SGTIN constructor throws, g can be set while t stays Nothing. That is
-            ' why the two parameter groups are checked separately.
-            If g IsNot Nothing Then
-                LogMsg(LogLevel.Information, GetString(15812))
-
-                Using conn As New SqlConnection(GetRenroVoConnectionString())
-                    If OpenConnection(conn, "") Then
-                        LogMsg(LogLevel.Information, GetString(15988), Obs.EPCData)
-                        conn.Close()
-                    End If
-                End Using
-            Else
-                LogMsg(LogLevel.Information, GetString(16202))
-            End If
-
-            If g IsNot Nothing Then
-                ' The parameter set must be the same size in both branches. The statement expects
-                ' every name, with DBNull standing in for missing values.
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16400), CUShort(g.FilterValue)))
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16434), g.CompanyPrefix))
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16466), g.ItemReference))
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16498), g.SerialNumber))
-            Else
-                Cmd.Parameters.AddWithValue(GetString(16400), DBNull.Value)
-                Cmd.Parameters.AddWithValue(GetString(16434), DBNull.Value)
-                Cmd.Parameters.AddWithValue(GetString(16466), DBNull.Value)
-                Cmd.Parameters.AddWithValue(GetString(16498), DBNull.Value)
-            End If
-
-            If t IsNot Nothing Then
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16534), t.Plant))
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16550), t.Line))
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16564), t.Year))
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16578), t.DOY))
-                Cmd.Parameters.Add(AsSqlParameter(GetString(16590), t.ReferenceNumber))
-            Else
-                Cmd.Parameters.AddWithValue(GetString(16534), DBNull.Value)
-                Cmd.Parameters.AddWithValue(GetString(16550), DBNull.Value)
-                Cmd.Parameters.AddWithValue(GetString(16564), DBNull.Value)
-                Cmd.Parameters.AddWithValue(GetString(16578), DBNull.Value)
-                Cmd.Parameters.AddWithValue(GetString(16590), DBNull.Value)
-            End If
-
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16620), Obs.PalletEPC, 37, True))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16644), Obs.Portal, 18, True))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16662), Obs.StationName, 20, False))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16690), Obs.Antenna))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16710), Obs.ObsTypeAsCode, 5, False))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16730), Obs.ErrorCode))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16754), Obs.Code1, 50, True))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16770), Obs.ObservationTime, False))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16806), Obs.EPCData, 37, False))
-            Cmd.Parameters.Add(AsSqlParameter(GetString(16826), Obs.SerializedTID, 50, True))
-
-            'Insert into the Observation Table'
-            Cmd.CommandText = GetString(14574)
-            Dim Result2 As Integer = 0
-
-            ' The caller may pass Cmd with a closed connection, so it is opened here if needed.
-            If Cmd.Connection.State <> ConnectionState.Open Then Cmd.Connection.Open()
-            Result2 = Cmd.ExecuteNonQuery()
-            LogMsgUncond(LogLevel.Information, GetString(16846), Cmd.CommandText)
-            LogMsgUncond(LogLevel.Information, GetString(17036), Result2.ToString)
-            ' Any positive row count counts as success.
-            If Result2 > 0 Then Result = True
-            LogMsgUncond(LogLevel.Information, GetString(17260), Result.ToString)
-        Catch ex As Exception
-            Result = False
-            ErrMsg = ex.Message
-            LogMsg(LogLevel.Fatal, GetString(17494), Obs.ToString, ex.Message)
-        Finally
-            ' Runs on success and on failure, so the shared connection is never left open by this
-            ' method.
-            If Cmd.Connection.State = ConnectionState.Open Then Cmd.Connection.Close()
         End Try
 
         Return Result

@@ -15,7 +15,7 @@ Partial Public Class RenroVoCoreService
     ''' Saves one product through p_UpdateProduct on the supplied command. The result is True only
     ''' when at least one row changed.
     ''' </summary>
-    Private Shared Function TrySaveProduct(ByVal eUpdateCmd As SqlCommand, _
+    Private Shared Function TryUpdateProduct(ByVal eUpdateCmd As SqlCommand, _
         ByVal p As Product, _
         ByRef sErrorDetails As String) As Boolean
 

@@ -46,6 +46,7 @@ Namespace RenroVo.Mivivio.Core
     ''' </summary>
     Shared Sub New()
       AddHandler RFIDTagRead, AddressOf OnRfidTagRead
+      StateChangedHandler = Sub(Status) RaiseEvent DBConnectionStateChange(Status)
     End Sub
 
     Friend Shared Sub RaiseClientConnectionChanged(Antenna As StationMaster, LoggedOn As Boolean)
@@ -190,9 +191,9 @@ Namespace RenroVo.Mivivio.Core
               End If
             End If
             LogMsg(LogLevel.Notice, "Client {0} is Error: {1}", Antenna.Name, Antenna.IsError.ToString())
-            ' Raised for both success and failure, with LoggedOn False when the lookup failed. It
-            ' is not raised when the database connection cannot be opened.
-            RaiseEvent ClientConnectionChanged(Antenna, Not Antenna.IsError)
+            ' Raised for both success and failure, with LoggedOn False when the station was
+            ' refused. It is not raised when the database connection cannot be opened.
+            RaiseEvent ClientConnectionChanged(Antenna, Not Response.IsError)
 
           Else
 
