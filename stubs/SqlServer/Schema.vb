@@ -103,12 +103,12 @@ Friend Class Schema
     Public Function OpenCatalog(ByVal file As String) As SqliteConnection
         SyncLock m_Created
             Dim isNew As Boolean = Not IO.File.Exists(file)
-            Dim db As New SqliteConnection("Data Source=" & file)
+            ' WAL lets readers go on while a session's transaction writes; a writer waits up to
+            ' ten seconds for another's transaction to end.
+            Dim db As New SqliteConnection("Data Source=" & file & ";Journal Mode=Wal;Default Timeout=10;Pooling=False")
             db.Open()
             Dim engine As New SqlEngine(db, Me)
-            engine.ExecuteDirect("PRAGMA busy_timeout = 10000")
             If isNew Then
-                engine.ExecuteDirect("PRAGMA journal_mode = WAL")
                 Dim outcomes As New List(Of Outcome)
                 engine.Run(m_Tables, SqlEngine.NewVariables(), outcomes)
             End If

@@ -46,8 +46,9 @@ Friend Class TdsSession
                 Dim type As Byte
                 Dim payload As Byte() = ReadMessage(type, status)
                 If payload Is Nothing Then Exit Do
-                ' A pooled connection handed out again: undo what its last user left open.
-                If (status And &H18) <> 0 AndAlso m_TransactionId <> 0 Then EndTransaction("ROLLBACK")
+                ' A pooled connection handed out again (reset, not keeping its transaction): undo
+                ' what its last user left open.
+                If (status And &H8) <> 0 AndAlso m_TransactionId <> 0 Then EndTransaction("ROLLBACK")
                 Select Case type
                     Case TypePrelogin : SendPrelogin()
                     Case TypeLogin : If Not Login(payload) Then Exit Do

@@ -51,6 +51,7 @@ Partial Public Class RenroVoCoreService
 		Try
 			Using cmd As SqlClient.SqlCommand = dbconn.CreateCommand()
 				cmd.CommandText = "GetStationMasterByName"
+				cmd.CommandType = CommandType.StoredProcedure
 				cmd.Parameters.AddWithValue("@varActivationKey", ActivationKey)
 				Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader()
 					If dr.Read Then
@@ -89,6 +90,7 @@ Partial Public Class RenroVoCoreService
 		Try
 			Using cmd As SqlClient.SqlCommand = dbconn.CreateCommand()
 				cmd.CommandText = "GetStationMasterByIPAddress"
+				cmd.CommandType = CommandType.StoredProcedure
 				cmd.Parameters.AddWithValue("@varAuthToken", AuthToken)
 				Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader()
 					If dr.Read Then
@@ -129,6 +131,7 @@ Partial Public Class RenroVoCoreService
 		Try
 			Using cmd As SqlClient.SqlCommand = dbconn.CreateCommand()
 				cmd.CommandText = "LogoutStationMaster"
+				cmd.CommandType = CommandType.StoredProcedure
 				cmd.Parameters.AddWithValue("@varAuthTimestamp", myStationRecord.AuthTimestamp)
 				cmd.Parameters.AddWithValue("@varName", myStationRecord.Name)
 				' Exactly one row must change; no match or several stations sharing the name both
@@ -146,6 +149,7 @@ Partial Public Class RenroVoCoreService
 		Try
 			Using cmd As SqlClient.SqlCommand = dbconn.CreateCommand()
 				cmd.CommandText = "UpdateStationMaster"
+				cmd.CommandType = CommandType.StoredProcedure
 				cmd.Parameters.AddWithValue("@varIPAddress", myRecord.IPAddress)
 				cmd.Parameters.AddWithValue("@varAuthToken", myRecord.AuthToken)
 				cmd.Parameters.AddWithValue("@varAuthTimestamp", myRecord.AuthTimestamp)
@@ -267,6 +271,7 @@ Partial Public Class RenroVoCoreService
 				Try
 					Using cmd As SqlClient.SqlCommand = dbconn.CreateCommand()
 						cmd.CommandText = "UpdateStationMasterByName"
+						cmd.CommandType = CommandType.StoredProcedure
 						cmd.Parameters.AddWithValue("@varStationType", myUpdateRecord.StationType)
 						cmd.Parameters.AddWithValue("@varDescription", myUpdateRecord.Description)
 						cmd.Parameters.AddWithValue("@varActivationKey", myUpdateRecord.ActivationKey)

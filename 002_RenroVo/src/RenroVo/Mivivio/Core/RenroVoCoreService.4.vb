@@ -170,9 +170,9 @@ Partial Public Class RenroVoCoreService
                 ElseIf Master.IsError Then
                     Response.SetError(Master.ErrCode, Master.ErrMsg)
                 Else
-                    ' This replaces the whole response with the object from GetAntenna, so the
-                    ' UnknownError default no longer applies on this path.
-                    Response = GetAntenna(Master.Name, AntennaId)
+                    ' This replaces the whole response with the object from GetAntenna, or an
+                    ' error when it finds none, so the UnknownError default no longer applies.
+                    Response = If(GetAntenna(Master.Name, AntennaId), New AntennaMaster(ErrorCode.NoRecordsFound, GetString(13146)))
 
                     If Not Response.IsError Then
                         FoundOne = True

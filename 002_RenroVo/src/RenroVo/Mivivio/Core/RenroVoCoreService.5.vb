@@ -151,6 +151,7 @@ Namespace RenroVo.Mivivio.Core
                 rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@EPCData", rObs.EPCData, 37, False))
                 rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SerializedTID", rObs.SerializedTID, 50, True))
                 rfidConn.CommandText = "bt.InsertObservation"
+                rfidConn.CommandType = CommandType.StoredProcedure
 
                 Dim nReturnCode As Integer = 0
 
@@ -164,6 +165,7 @@ Namespace RenroVo.Mivivio.Core
                 ' ExecuteNonQuery returns the rows affected, as the procedure reports them. If the
                 ' procedure turns off row counts, this returns -1 and the call counts as failed.
                 nReturnCode = rfidConn.ExecuteNonQuery
+                rfidConn.CommandType = CommandType.Text
 
                 AppLogger.LogMsgUncond(LogLevel.Debug, "DA.InsertObservation called SPROC with params...calling...@0", rfidConn.CommandText)
                 AppLogger.LogMsgUncond(LogLevel.Debug, "DA.InsertObservation called SPROC with params...rows affected: @0", nReturnCode.ToString)

@@ -36,6 +36,7 @@ Namespace RenroVo.Mivivio.Core
                 ' added or they would be sent to AddNewPallet as well.
                 cmd.Parameters.Clear()
                 cmd.CommandText = "AddNewPallet"
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.AddWithValue("@RFIDTID", p)
                 If cmd.Connection.State <> ConnectionState.Open Then
                     cmd.Connection.Open()
@@ -48,6 +49,7 @@ Namespace RenroVo.Mivivio.Core
                         newid = SqlConnectionManager.GetLongValue(rdr("RecordSurrogateID"), 0L)
                     End While
                 End Using
+                cmd.CommandType = CommandType.Text
                 AppLogger.LogMsg(LogLevel.Verbose, "AddNewPallet reported that new id is now the value of {0}", newid.ToString)
             Catch e As Exception
                 AppLogger.LogMsg(LogLevel.Exception, "AddNewPallet failed with Exception {0}", e.Message)
@@ -80,6 +82,7 @@ Namespace RenroVo.Mivivio.Core
             Try
                 Using cmd As SqlCommand = conn.CreateCommand
                     cmd.CommandText = "GetPalletsBySGTIN"
+                    cmd.CommandType = CommandType.StoredProcedure
                     cmd.Parameters.AddWithValue("@BoxId", i)
                     Using rdr = cmd.ExecuteReader
                         While rdr.Read()
@@ -122,6 +125,7 @@ Namespace RenroVo.Mivivio.Core
                 Using cmdSci As New SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())
                     Using cmd As SqlCommand = cmdSci.CreateCommand
                         cmd.CommandText = "GetPalletsByStatus"
+                        cmd.CommandType = CommandType.StoredProcedure
                         cmd.Parameters.AddWithValue("@Status", p)
                         If cmdSci.State <> ConnectionState.Open Then cmdSci.Open()
 
@@ -167,6 +171,7 @@ Namespace RenroVo.Mivivio.Core
                 ' parameters are added.
                 cmd.Parameters.Clear()
                 cmd.CommandText = "AddProduct"
+                cmd.CommandType = CommandType.StoredProcedure
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@CompanyPrefix", p.CompanyPrefix))
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@GTIN", p.GTIN))
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@GTIN12", p.GTIN12))

@@ -30,6 +30,7 @@ Partial Public Class RenroVoCoreService
             eUpdateCmd.Parameters.Clear()
 
             eUpdateCmd.CommandText = "p_UpdateProduct"
+            eUpdateCmd.CommandType = CommandType.StoredProcedure
 
             ' Add all of the parameters
             eUpdateCmd.Parameters.Add(AsSqlParameter("@RecordID", p.RecordId))
@@ -157,6 +158,7 @@ Partial Public Class RenroVoCoreService
             ' connection makes ExecuteReader throw, and that ends in the Catch.
             Using eCmd As SqlCommand = eConn.CreateCommand
                 eCmd.CommandText = "p_GetProduct"
+                eCmd.CommandType = CommandType.StoredProcedure
 
                 eCmd.Parameters.AddWithValue("@RecordID", iRecordNo)
 
