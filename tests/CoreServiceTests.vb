@@ -127,4 +127,119 @@ Public Class CoreServiceTests
         ui.Abort()
     End Sub
 
+    <Fact>
+    Public Sub EmbeddedFacadeServesStations()
+        Dim token As String = Db.AddStation("EMB1")
+        Db.Execute("INSERT INTO AntennaMaster (stationName, rfidAntennaId, rfidAntennaName, rfidAntenna, txthreshold, rxthreshold, isEnabled, timeStamp) VALUES (@p0, 1, 'Lane', '1', 20, -50, 1, @p1)", "EMB1", Date.Now)
+        Db.Execute("INSERT INTO Product (CompanyPrefix, GTIN, SKU, ProductDescription) VALUES (614141, @p0, 'SKU-1', 'Widget')", 80614141123458L)
+        Dim obs As New Observation(Date.Now, New RenleTro.RFID.EPCglobal.TDS.SGTIN96("3074257BF7194E4000001A85"), 1, Observation.ObservationType.NetPack) With {.Portal = "1", .Type = "Read", .Status = "Seen"}
+        Using embedded As New EmbeddedCoreClient()
+            Assert.Equal("Lane", embedded.GetAntennaMaster(token, 1).PortalName)
+            Dim logged As CoreResponse = embedded.LogObservation(token, obs)
+            Assert.False(logged.IsError, logged.ToString())
+            Assert.Equal(614141L, Db.Execute("SELECT CompanyPrefix FROM Observation WHERE LocationName = 'EMB1'"))
+            Assert.Equal("SKU-1", embedded.Products_GetByGTIN(token, 80614141123458L).ProductList.Single().SKU)
+            Assert.False(embedded.SetStationStatus(token, New StationStatus()).IsError)
+            embedded.StationLogOff(token)
+            Assert.Equal(ErrorCode.PartNotFound, embedded.LogObservation(token, obs).ErrCode)
+        End Using
+    End Sub
+
+    Private Shared Sub LoadBrokenConfiguration()
+        AppDomain.CurrentDomain.SetData("result", App.Configuration.SQLRenroVoDataSource)
+    End Sub
+
+    <Fact>
+    Public Sub BrokenConfigurationIsMovedAsideAndDefaultsLoad()
+        Dim file As String = CType(App.Configuration.Provider, Westwind.Utilities.Configuration.ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
+        Dim folder As String = IO.Path.GetDirectoryName(file)
+        Dim saved As String = If(IO.File.Exists(file), IO.File.ReadAllText(file), Nothing)
+        Dim broken As String = "<?xml version=""1.0""?><configuration><configSections><section name=""AppConfig"" type=""System.Configuration.NameValueSectionHandler,System,Version=1.0.3300.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"" /></configSections>" &
+            "<AppConfig><add key=""SQLRenroVoDataSource"" value=""elsewhere"" /><add key=""ObservationLogPurgeDays"" value=""many"" /></AppConfig></configuration>"
+        IO.File.WriteAllText(file, broken)
+        Try
+            Assert.Equal("SQLHOST01\SQLEXPRESS2017", LicenceGate.InFreshDomain(AddressOf LoadBrokenConfiguration))
+            Dim moved As String = IO.Directory.GetFiles(folder, "AppConfig_broken_*.json").Single()
+            Assert.Equal(broken, IO.File.ReadAllText(moved))
+            IO.File.Delete(moved)
+        Finally
+            If saved Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllText(file, saved)
+        End Try
+    End Sub
+
+End Class
+
+<Collection("Core service")>
+Public Class CoreServiceEventTests
+
+    Private ReadOnly Db As CoreServiceFixture
+    Private ReadOnly Heard As New List(Of String)
+
+    Public Sub New(ByVal fixture As CoreServiceFixture)
+        Db = fixture
+    End Sub
+
+    Private Sub OnStation(ByVal EventType As StationEventType, ByVal Info As StationInfo)
+        SyncLock Heard
+            Heard.Add(Info.Name & " " & EventType.ToString())
+        End SyncLock
+    End Sub
+
+    Private Sub OnService(ByVal Status As ServiceStatus)
+        SyncLock Heard
+            Heard.Add("database " & Status.State.ToString())
+        End SyncLock
+    End Sub
+
+    Private Function HasHeard(ByVal what As String) As Boolean
+        Dim until As Date = Date.Now.AddSeconds(10)
+        Do
+            SyncLock Heard
+                If Heard.Contains(what) Then Return True
+            End SyncLock
+            Threading.Thread.Sleep(50)
+        Loop While Date.Now < until
+        Return False
+    End Function
+
+    <Fact>
+    Public Sub SubscribedUiClientHearsStationAndDatabaseChanges()
+        AddHandler CoreUICallbackHandler.StationEvent, AddressOf OnStation
+        AddHandler CoreUICallbackHandler.ServiceStateStateChanged, AddressOf OnService
+        Dim ui As New CoreUIClient(New InstanceContext(New CoreUICallbackHandler()), "TCPCoreUIService")
+        Try
+            ui.Subscribe()
+            Dim token As String = Db.AddStation("EV1")
+            Using embedded As New EmbeddedCoreClient()
+                embedded.StationLogOff(token)
+                Assert.True(HasHeard("EV1 LoggedOff"))
+
+                Dim source As String = App.Configuration.SQLRenroVoDataSource
+                App.Configuration.SQLRenroVoDataSource = "127.0.0.1,1"
+                Try
+                    Assert.Equal(ErrorCode.DatabaseError, embedded.SetStationStatus(token, New StationStatus()).ErrCode)
+                Finally
+                    App.Configuration.SQLRenroVoDataSource = source
+                End Try
+                Assert.True(HasHeard("database Closed"))
+                embedded.SetStationStatus(token, New StationStatus())
+                Assert.True(HasHeard("database Open"))
+            End Using
+            ui.Unsubscribe()
+        Finally
+            RemoveHandler CoreUICallbackHandler.StationEvent, AddressOf OnStation
+            RemoveHandler CoreUICallbackHandler.ServiceStateStateChanged, AddressOf OnService
+            ui.Abort()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StationsSubscribeThroughTheCoreService()
+        Dim station As ICoreService = Db.StationService(New TagReadRecorder())
+        station.Subscribe()
+        station.Unsubscribe()
+        Assert.False(String.IsNullOrEmpty(station.GetVersion()))
+        CoreServiceFixture.Abort(station)
+    End Sub
+
 End Class

@@ -95,11 +95,12 @@ Public Interface ICoreService
 End Interface
 
 ''' <summary>
-''' Callbacks to the stations subscribed through ICoreService.Subscribe.
+''' Callbacks to the stations subscribed through ICoreService.Subscribe. Callbacks are one-way,
+''' so the service never waits on a client while it handles another's call.
 ''' </summary>
 Public Interface ICoreServiceEvents
 
-    <OperationContract()>
+    <OperationContract(IsOneWay:=True)>
     Sub RFIDTagRead(ByVal TagInfo As RFIDTagReadInfo)
 
 End Interface
@@ -166,13 +167,13 @@ Public Interface ICoreUIService
 End Interface
 
 ''' <summary>
-''' Callbacks to the UI clients subscribed through ICoreUIService.Subscribe.
+''' Callbacks to the UI clients subscribed through ICoreUIService.Subscribe; one-way, as above.
 ''' </summary>
 Public Interface ICoreUIServiceEvents
 
-    <OperationContract()>
+    <OperationContract(IsOneWay:=True)>
     Sub ServiceStateChanged(ByVal DBStatus As ServiceStatus)
-    <OperationContract()>
+    <OperationContract(IsOneWay:=True)>
     Sub StationChanged(ByVal EventType As StationEventType, ByVal StnInfo As StationInfo)
 
 End Interface
