@@ -158,6 +158,7 @@ Partial Public Class RenroVoCoreService
                         Else
                             Try
                                 tSQLTransaction.Rollback()
+                                retval.SetError(ErrorCode.Internal_SP_ResultError, retval.ErrMsg)
                             Catch exRB As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "InternalProduct_Insert() ERROR trying to 'Roll Back' data changess: {0}", exRB.Message)
                             End Try

@@ -91,7 +91,7 @@ Partial Public Class RenroVoCoreService
     ''' Inserts one TableMaster row on a command the caller supplies. It returns True when the
     ''' insert changed at least one row.
     ''' </summary>
-    Private Shared Function InsertTableMaster(cmd As SqlCommand, ByVal master As TableMaster, ByVal errorMsg As String) As Boolean
+    Private Shared Function InsertTableMaster(cmd As SqlCommand, ByVal master As TableMaster, ByRef errorMsg As String) As Boolean
         Dim result As Boolean = False
         Try
             LogMsg(LogLevel.Debug, "executeInsertTableMaster")
@@ -125,7 +125,7 @@ Partial Public Class RenroVoCoreService
     ''' Updates the row whose RecordId matches master.RecordId. If no row matches, nothing changes
     ''' and the result is False, with no exception.
     ''' </summary>
-    Private Shared Function UpdateTableMaster(cmd As SqlCommand, ByVal master As TableMaster, ByVal errorMsg As String) As Boolean
+    Private Shared Function UpdateTableMaster(cmd As SqlCommand, ByVal master As TableMaster, ByRef errorMsg As String) As Boolean
         Dim result As Boolean = False
         Try
             LogMsg(LogLevel.Debug, "executeUpdateTableMaster")

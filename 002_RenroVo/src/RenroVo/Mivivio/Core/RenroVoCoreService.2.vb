@@ -115,6 +115,9 @@ Namespace RenroVo.Mivivio.Core
                                     Try
                                         newTrans.Commit()
                                         Response.ClearError()
+                                        ' The stored read goes out to the stations subscribed through ICoreService.
+                                        RaiseEvent RFIDTagRead(New RFIDTagReadInfo With {.ObservationTime = Obs.ObservationTime, .EPCData = Obs.EPCData, .SerializedTID = Obs.SerializedTID, .Portal = CInt(Val(Obs.Portal)),
+                                            .StationName = Obs.StationName, .Antenna = Obs.Antenna, .ObsType = Obs.ObsType, .ErrorCode = Obs.ErrorCode, .Code1 = Obs.Code1})
                                         GoTo Tail
                                     Catch ex As Exception
                                         AppLogger.LogMsg(LogLevel.Error, "Commit Transaction Error ({0})", ex.Message)

@@ -347,7 +347,7 @@ Namespace RenroVo.Mivivio.Core
         ''' Save a tag record to the database
         ''' </summary>
         ''' <param name="cmd">SqlCommand object</param>
-        ''' <param name="strEpc">Value stored as the record's process id</param>
+        ''' <param name="strEpc">Value stored as the record's track number</param>
         ''' <param name="strNbr">RFID EPC</param>
         ''' <param name="errMsg">Return exceptions here</param>
         ''' <returns>TRUE if successful, FALSE otherwise. 
@@ -362,9 +362,9 @@ Namespace RenroVo.Mivivio.Core
                         " VALUES " +
                         " (@epc_data, @tracknumber, @last_read_time) "
 
-                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@midprocid", strEpc, 37, True))
+                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@tracknumber", strEpc, 37, True))
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@epc_data", strNbr, 37, False))
-                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@zdbupdtime", DateAndTime.Now, False))
+                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@last_read_time", DateAndTime.Now, False))
 
                 cmd.CommandText = "INSERT INTO tblreadtrackrecords " +
                         " (epc_data, tracknumber, last_read_time) " +
@@ -387,12 +387,6 @@ Namespace RenroVo.Mivivio.Core
                 bReturnVal = False
                 errMsg = ex.Message
                 AppLogger.LogMsg(LogLevel.WARN, "Error inserting tblreadtrackrecords: {0}, exc-msg:{1}", strNbr, ex.Message)
-            Finally
-                ' Closes the connection in every case, as in InsertEpcTid, including a connection
-                ' the caller opened.
-                If cmd.Connection.State = Data.ConnectionState.Open Then
-                    cmd.Connection.Close()
-                End If
             End Try
             Return bReturnVal
         End Function
@@ -423,12 +417,6 @@ Namespace RenroVo.Mivivio.Core
                 bReturnVal = False
                 errMsg = ex.Message
                 AppLogger.LogMsg(LogLevel.WARN, "Error inserting tblreadtrackrecords: {0}, exc-msg:{1}", nKey.ToString(), ex.Message)
-            Finally
-                ' Closes the connection in every case, including one the caller had opened, so
-                ' later work on the same command must reopen it.
-                If cmd.Connection.State = Data.ConnectionState.Open Then
-                    cmd.Connection.Close()
-                End If
             End Try
             Return bReturnVal
         End Function

@@ -163,7 +163,7 @@ Namespace RenroVo.Mivivio.Core
         ''' Adds one product row through AddProduct. String parameters carry the maximum lengths
         ''' shown, such as 50, 100 or 500, and these must match the procedure's declared sizes.
         ''' </summary>
-        Private Shared Function TrySaveProduct(cmd As SqlCommand, p As Product, errormessage As String) As Boolean
+        Private Shared Function TrySaveProduct(cmd As SqlCommand, p As Product, ByRef errormessage As String) As Boolean
             Dim res As Boolean = False
             Try
                 AppLogger.LogMsg(LogLevel.Verbose, "Attempting to add a Product")

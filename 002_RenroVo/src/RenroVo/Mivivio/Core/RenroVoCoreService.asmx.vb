@@ -95,9 +95,10 @@ Partial Public Class RenroVoCoreService
                         Else
                             'unsuccessful, rollback the transaction
                             Try
-                                ' A rollback failure is logged and swallowed, and the response
-                                ' keeps whatever error state the insert step left.
+                                ' A rollback failure is logged and swallowed; after a rollback the response
+                                ' reports the insert step's message.
                                 dbtrans.Rollback()
+                                ret.SetError(ErrorCode.InternalError, ret.ErrMsg)
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, CoreConstants.GlxTrk.Db.UnableToRollbackTrans, ex.Message)
                             End Try
@@ -203,6 +204,7 @@ Partial Public Class RenroVoCoreService
                             'unsuccessful, rollback the transaction
                             Try
                                 dbtrans.Rollback()
+                                ret.SetError(ErrorCode.InternalError, ret.ErrMsg)
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, CoreConstants.GlxTrk.Db.UnableToRollbackTrans, ex.Message)
                             End Try
