@@ -83,6 +83,25 @@ Namespace TagObservationStorage
         Private m_lngReadyQueue As Integer = 0
 
         ''' <summary>
+        ''' The store keeps its file, TagObservationStore.sdf, and a file with its version in
+        ''' strFolder; OpenStore creates them when they are missing.
+        ''' </summary>
+        Public Sub New(ByVal strFolder As String)
+            m_strDBPath = Path.Combine(strFolder, DB_FILENAME)
+            m_strVersionFilename = Path.ChangeExtension(m_strDBPath, "ver")
+            m_strConnectionString = "Data Source=" & m_strDBPath
+            m_csReadyUnlock = New ManualResetEvent(False)
+            m_clsDatabase = New SqlCeDatabase()
+        End Sub
+
+        ''' <summary>
+        ''' The tables by name, as information_schema reports them.
+        ''' </summary>
+        Shared Sub New()
+            K_NAMED_DDL = New SortedList(Of String, String) From {{"BundleLog", TABLE_BUNDLE_LOG}, {"PalletLog", TABLE_PALLET_LOG}, {"TagObservationLog", TABLE_TAG_OBSERVATIONS}}
+        End Sub
+
+        ''' <summary>
         ''' These properties return the cached counts and run no query.
         ''' </summary>
         Public ReadOnly Property UploadQueue As Integer

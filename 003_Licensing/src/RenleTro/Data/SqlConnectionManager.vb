@@ -117,6 +117,26 @@ Public Class SqlConnectionManager
         Return Param
     End Function
 
+    ''' <summary>
+    ''' A date as a SQL literal in the given layout.
+    ''' </summary>
+    Public Shared Function AsValueString(ByVal Value As Date, ByVal Format As String) As String
+        Return "'" & Value.ToString(Format, CultureInfo.InvariantCulture) & "'"
+    End Function
+
+    ''' <summary>
+    ''' Text as a SQL literal cut to MaxLength characters; with Nullable an empty text is NULL.
+    ''' </summary>
+    Public Shared Function AsValueString(ByVal Value As String, ByVal MaxLength As Integer, ByVal Nullable As Boolean) As String
+        If String.IsNullOrEmpty(Value) Then Return If(Nullable, "NULL", "''")
+        If Value.Length > MaxLength Then Value = Value.Substring(0, MaxLength)
+        Return "'" & Value.Replace("'", "''") & "'"
+    End Function
+
+    Public Shared Function AsValueString(ByVal Value As Long) As String
+        Return Value.ToString(CultureInfo.InvariantCulture)
+    End Function
+
 End Class
 
 End Namespace

@@ -16,7 +16,9 @@ Public Class frmMain
     Private ReadOnly Online As New ListBox With {.Name = "Online", .Dock = DockStyle.Fill}
     Private ReadOnly Connection As New ToolStripStatusLabel("Disconnected") With {.Name = "Connection"}
     Private ReadOnly Databases As New ToolStripStatusLabel() With {.Name = "Databases"}
+    Private ReadOnly Notice As New ToolStripStatusLabel() With {.Name = "Notice"}
     Private Live As CoreUIClientControl
+    Private AntennasOf As String
 
     Public Sub New()
         Text = "RenroVo Mivivio"
@@ -33,7 +35,7 @@ Public Class frmMain
         layout.Controls.Add(Antennas)
         layout.Controls.Add(Online)
         Dim status As New StatusStrip()
-        status.Items.AddRange(New ToolStripItem() {Connection, Databases})
+        status.Items.AddRange(New ToolStripItem() {Connection, Databases, Notice})
         Controls.Add(layout)
         Controls.Add(status)
 
@@ -87,13 +89,24 @@ Public Class frmMain
 
 #Region "Stations and antennas"
 
+    ''' <summary>
+    ''' DBManager catches its own failures, but under Mono its Abort of a client that never reached
+    ''' the service throws again from inside that Catch.
+    ''' </summary>
+    Private Shared Function Guarded(Of T)(ByVal action As Func(Of T), ByVal failed As T) As T
+        Try
+            Return action()
+        Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Warning, "Core service call failed: {0}", ex.Message)
+            Return failed
+        End Try
+    End Function
+
     Private Sub LoadStations()
         Stations.Rows.Clear()
-        Dim list As List(Of StationMaster) = DBManager.GetStationList()
-        If list Is Nothing Then
-            Connection.Text = "Stations could not be loaded"
-            Return
-        End If
+        Dim list As List(Of StationMaster) = Guarded(Function() DBManager.GetStationList(), Nothing)
+        Notice.Text = If(list Is Nothing, "Stations could not be loaded", "")
+        If list Is Nothing Then Return
         For Each s As StationMaster In list
             Dim index As Integer = Stations.Rows.Add(s.Name, s.StationType, s.Description, s.ActivationKey, s.LicenseKey, s.TampDelay, s.TagMgrTimeOut, s.TagMgrDupTime)
             Stations.Rows(index).Tag = s
@@ -105,18 +118,24 @@ Public Class frmMain
         Return CStr(Stations.CurrentRow.Cells("Name").Value)
     End Function
 
+    ''' <summary>
+    ''' The antennas of the selected station, read again only when another station is selected.
+    ''' </summary>
     Private Sub LoadAntennas()
-        Antennas.Rows.Clear()
         Dim station As String = SelectedStation()
+        If station = AntennasOf Then Return
+        AntennasOf = station
+        Antennas.Rows.Clear()
         If String.IsNullOrEmpty(station) Then Return
-        For Each a As AntennaMaster In DBManager.GetAntennaMasterList(station)
+        For Each a As AntennaMaster In Guarded(Function() DBManager.GetAntennaMasterList(station), New List(Of AntennaMaster))
             Dim index As Integer = Antennas.Rows.Add(a.AntennaID, a.PortalName, a.RFIDAntenna, a.TxPower, a.RxSensitivity, a.Enabled)
             Antennas.Rows(index).Tag = a
         Next
     End Sub
 
     ''' <summary>
-    ''' Adds the current row as a new station, or saves the changes to one that was loaded.
+    ''' Adds the current row as a new station, or saves the changes to one that was loaded; a saved
+    ''' row is then marked as stored.
     ''' </summary>
     Private Sub SaveStation(ByVal sender As Object, ByVal e As EventArgs)
         Dim row As DataGridViewRow = Stations.CurrentRow
@@ -125,16 +144,14 @@ Public Class frmMain
             .Description = CStr(row.Cells("Description").Value), .ActivationKey = CStr(row.Cells("ActivationKey").Value),
             .LicenseKey = CStr(row.Cells("LicenseKey").Value), .TampDelay = CInt(Val(row.Cells("TampDelay").Value)),
             .TagMgrTimeOut = CInt(Val(row.Cells("TagMgrTimeOut").Value)), .TagMgrDupTime = CInt(Val(row.Cells("TagMgrDupTime").Value))}
-        Dim saved As Boolean = If(row.Tag Is Nothing, DBManager.AddStation(s, row.Index), DBManager.UpdateStation(s))
-        If Not saved Then MessageBox.Show(Me, "The station was not saved.", Text)
-        LoadStations()
+        Dim saved As Boolean = Guarded(Function() If(row.Tag Is Nothing, DBManager.AddStation(s, row.Index), DBManager.UpdateStation(s)), False)
+        If saved Then row.Tag = s Else MessageBox.Show(Me, "The station was not saved.", Text)
     End Sub
 
     Private Sub DeleteStation(ByVal sender As Object, ByVal e As EventArgs)
         Dim station As String = SelectedStation()
         If String.IsNullOrEmpty(station) Then Return
-        If Not DBManager.DeleteStation(station) Then MessageBox.Show(Me, "The station was not deleted.", Text)
-        LoadStations()
+        If Guarded(Function() DBManager.DeleteStation(station), False) Then Stations.Rows.Remove(Stations.CurrentRow) Else MessageBox.Show(Me, "The station was not deleted.", Text)
     End Sub
 
     Private Sub SaveAntenna(ByVal sender As Object, ByVal e As EventArgs)
@@ -145,16 +162,14 @@ Public Class frmMain
             .PortalName = CStr(row.Cells("PortalName").Value), .RFIDAntenna = CInt(Val(row.Cells("RFIDAntenna").Value)),
             .TxPower = Val(row.Cells("TxPower").Value), .RxSensitivity = CInt(Val(row.Cells("RxSensitivity").Value)),
             .Enabled = CBool(If(row.Cells("Enabled").Value, False))}
-        Dim saved As Boolean = If(row.Tag Is Nothing, DBManager.InsertAntennaMaster(a), DBManager.UpdateAntennaMaster(a))
-        If Not saved Then MessageBox.Show(Me, "The antenna was not saved.", Text)
-        LoadAntennas()
+        Dim saved As Boolean = Guarded(Function() If(row.Tag Is Nothing, DBManager.InsertAntennaMaster(a), DBManager.UpdateAntennaMaster(a)), False)
+        If saved Then row.Tag = a Else MessageBox.Show(Me, "The antenna was not saved.", Text)
     End Sub
 
     Private Sub DeleteAntenna(ByVal sender As Object, ByVal e As EventArgs)
         Dim row As DataGridViewRow = Antennas.CurrentRow
         If row Is Nothing OrElse row.Tag Is Nothing Then Return
-        If Not DBManager.DeleteAntennaMaster(SelectedStation(), CType(row.Tag, AntennaMaster).AntennaID) Then MessageBox.Show(Me, "The antenna was not deleted.", Text)
-        LoadAntennas()
+        If Guarded(Function() DBManager.DeleteAntennaMaster(SelectedStation(), CType(row.Tag, AntennaMaster).AntennaID), False) Then Antennas.Rows.Remove(row) Else MessageBox.Show(Me, "The antenna was not deleted.", Text)
     End Sub
 
 #End Region

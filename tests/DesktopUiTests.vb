@@ -1,0 +1,168 @@
+Imports System.Threading
+Imports System.Windows.Forms
+Imports RenleTro.RenroVo.Mivivio.Core
+Imports RenroVo.Mivivio.CoreUI
+
+''' <summary>
+''' The desktop UI under Xvfb, with the core service and the SQL Server stand-in running. Under
+''' Mono every DBManager call ends only when its duplex client's Close times out, about a minute.
+''' </summary>
+<Collection("Core service")>
+Public Class DesktopUiTests
+
+    Private ReadOnly Db As CoreServiceFixture
+
+    Public Sub New(ByVal fixture As CoreServiceFixture)
+        Db = fixture
+    End Sub
+
+    ''' <summary>
+    ''' frmMain shown on a thread of its own, as the application shows it once its start has passed
+    ''' the licence check.
+    ''' </summary>
+    Private Class Window
+        Implements IDisposable
+
+        Public Form As frmMain
+        Private ReadOnly UiThread As Thread
+
+        Public Sub New()
+            Dim shown As New ManualResetEvent(False)
+            UiThread = New Thread(Sub()
+                                      Form = New frmMain()
+                                      AddHandler Form.Shown, Sub() shown.Set()
+                                      Application.Run(Form)
+                                  End Sub)
+            UiThread.SetApartmentState(ApartmentState.STA)
+            UiThread.Start()
+            Assert.True(shown.WaitOne(TimeSpan.FromMinutes(3)), "the window did not show")
+        End Sub
+
+        Public Function Act(Of T)(ByVal action As Func(Of T)) As T
+            Return CType(Form.Invoke(action), T)
+        End Function
+
+        Public Function Grid(ByVal name As String) As DataGridView
+            Return CType(Form.Controls.Find(name, True).Single(), DataGridView)
+        End Function
+
+        Public Function Status(ByVal name As String) As String
+            Return Act(Function() Form.Controls.OfType(Of StatusStrip)().Single().Items(name).Text)
+        End Function
+
+        Public Sub Click(ByVal button As String)
+            Act(Function()
+                    CType(Form.Controls.Find(button, True).Single(), Button).PerformClick()
+                    Return True
+                End Function)
+        End Sub
+
+        ''' <summary>
+        ''' A new row in the grid, made current.
+        ''' </summary>
+        Public Sub Enter(ByVal grid As String, ByVal ParamArray values As Object())
+            Act(Function()
+                    Dim view As DataGridView = Me.Grid(grid)
+                    Dim index As Integer = view.Rows.Add(values)
+                    view.CurrentCell = view.Rows(index).Cells(0)
+                    Return True
+                End Function)
+        End Sub
+
+        Public Function Eventually(ByVal condition As Func(Of Boolean)) As Boolean
+            Dim until As Date = Date.Now.AddSeconds(30)
+            Do
+                If Act(condition) Then Return True
+                Thread.Sleep(200)
+            Loop While Date.Now < until
+            Return False
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Act(Function()
+                    Form.Close()
+                    Return True
+                End Function)
+            UiThread.Join(TimeSpan.FromSeconds(30))
+        End Sub
+    End Class
+
+    Private Shared Sub RunTheApplication()
+        Try
+            Dim start As Type = GetType(frmMain).Assembly.GetType("AppStartup.StartupApplication", True)
+            start.GetMethod("Main").Invoke(Nothing, New Object() {New String() {}})
+            AppDomain.CurrentDomain.SetData("result", "started")
+        Catch ex As Exception
+            While ex.InnerException IsNot Nothing
+                ex = ex.InnerException
+            End While
+            AppDomain.CurrentDomain.SetData("result", ex.GetType().Name)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StartRefusesWithoutALicence()
+        Assert.Equal(GetType(System.ComponentModel.LicenseException).Name, LicenceGate.InFreshDomain(AddressOf RunTheApplication))
+    End Sub
+
+    <Fact>
+    Public Sub MainWindowShowsTheLinkAndAddsStationsAndAntennas()
+        Dim token As String = Db.AddStation("UIWIN1")
+        Using embedded As New EmbeddedCoreClient()
+            embedded.SetStationStatus(token, New StationStatus With {.Status = "Ready"})
+        End Using
+        Using w As New Window()
+            Assert.True(w.Eventually(Function() w.Status("Connection") = "Connected"))
+            Assert.True(w.Eventually(Function() w.Form.Controls.Find("Online", True).OfType(Of ListBox)().Single().Items.Cast(Of String)().Any(Function(s) s.StartsWith("UIWIN1"))))
+            Assert.StartsWith("Database Open", w.Status("Databases"))
+
+            w.Enter("Stations", "UIWIN2", "Portal", "from the window", "ACT-UIWIN2", "", 1, 2, 3)
+            w.Click("SaveStation")
+            Assert.Equal("from the window", Db.Execute("SELECT Description FROM StationMaster WHERE Name = 'UIWIN2'"))
+
+            w.Enter("Antennas", 4, "Gate", 2, 30.5, -60, True)
+            w.Click("SaveAntenna")
+            Assert.Equal("Gate", Db.Execute("SELECT rfidAntennaName FROM AntennaMaster WHERE stationName = 'UIWIN2' AND rfidAntennaId = 4"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutTheServiceTheWindowShowsItIsDisconnected()
+        MyServices.ServiceContainer.Stop()
+        Try
+            Using w As New Window()
+                Assert.Equal("Stations could not be loaded", w.Status("Notice"))
+                Thread.Sleep(2000)
+                Assert.Equal("Disconnected", w.Status("Connection"))
+                Assert.Equal(0, w.Act(Function() w.Grid("Stations").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow)))
+            End Using
+        Finally
+            Dim starter As New Thread(AddressOf MyServices.ServiceContainer.Start)
+            starter.Start()
+            starter.Join()
+        End Try
+    End Sub
+
+    Private Shared Sub LoadTheUiConfiguration()
+        AppDomain.CurrentDomain.SetData("result", App.Configuration.CoreEndpointName)
+    End Sub
+
+    <Fact>
+    Public Sub BrokenConfigXmlIsMovedAsideAndDefaultsLoad()
+        Dim file As String = CType(App.Configuration.Provider, Westwind.Utilities.Configuration.ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
+        Dim folder As String = IO.Path.GetDirectoryName(file)
+        Dim saved As String = If(IO.File.Exists(file), IO.File.ReadAllText(file), Nothing)
+        Dim broken As String = "<?xml version=""1.0""?><configuration><configSections><section name=""AppConfig"" type=""System.Configuration.NameValueSectionHandler,System,Version=1.0.3300.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"" /></configSections>" &
+            "<AppConfig><add key=""CoreEndpointName"" value=""elsewhere"" /><add key=""WindowState"" value=""sideways"" /></AppConfig></configuration>"
+        IO.File.WriteAllText(file, broken)
+        Try
+            Assert.Equal("netPipe_CoreUI", LicenceGate.InFreshDomain(AddressOf LoadTheUiConfiguration))
+            Dim moved As String = IO.Directory.GetFiles(folder, "config.OLD.*").Single()
+            Assert.Equal(broken, IO.File.ReadAllText(moved))
+            IO.File.Delete(moved)
+        Finally
+            If saved Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllText(file, saved)
+        End Try
+    End Sub
+
+End Class
