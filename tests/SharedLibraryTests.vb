@@ -25,6 +25,13 @@ Public Class SharedLibraryTests
     End Sub
 
     <Fact>
+    Public Sub CoreServiceLicenceProviderRefusesEveryCheck()
+        Dim provider As LicenseProvider = CType(Activator.CreateInstance(GetType(RenroVo.Mivivio.Core.App).Assembly.GetType("Licensing.FloatingLicenseProvider", True), True), LicenseProvider)
+        Assert.Null(provider.GetLicense(LicenseManager.CurrentContext, GetType(Object), Nothing, False))
+        Assert.Null(provider.GetLicense(LicenseManager.CurrentContext, GetType(Object), Nothing, False))
+    End Sub
+
+    <Fact>
     Public Sub DecodesKnownSgtin96Tag()
         Dim tag As New SGTIN96("3074257BF7194E4000001A85")
         Assert.Equal(3, tag.FilterValue)
