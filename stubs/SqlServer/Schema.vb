@@ -1,3 +1,4 @@
+' STAND-IN for SQL Server (see Program.vb): part of its TDS listener over SQLite.
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
