@@ -152,19 +152,8 @@ Public Class CoreServiceTests
     <Fact>
     Public Sub BrokenConfigurationIsMovedAsideAndDefaultsLoad()
         Dim file As String = CType(App.Configuration.Provider, Westwind.Utilities.Configuration.ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
-        Dim folder As String = IO.Path.GetDirectoryName(file)
-        Dim saved As String = If(IO.File.Exists(file), IO.File.ReadAllText(file), Nothing)
-        Dim broken As String = "<?xml version=""1.0""?><configuration><configSections><section name=""AppConfig"" type=""System.Configuration.NameValueSectionHandler,System,Version=1.0.3300.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"" /></configSections>" &
-            "<AppConfig><add key=""SQLRenroVoDataSource"" value=""elsewhere"" /><add key=""ObservationLogPurgeDays"" value=""many"" /></AppConfig></configuration>"
-        IO.File.WriteAllText(file, broken)
-        Try
-            Assert.Equal("SQLHOST01\SQLEXPRESS2017", LicenceGate.InFreshDomain(AddressOf LoadBrokenConfiguration))
-            Dim moved As String = IO.Directory.GetFiles(folder, "AppConfig_broken_*.json").Single()
-            Assert.Equal(broken, IO.File.ReadAllText(moved))
-            IO.File.Delete(moved)
-        Finally
-            If saved Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllText(file, saved)
-        End Try
+        Assert.Equal("SQLHOST01\SQLEXPRESS2017", LicenceGate.WithBrokenConfiguration(file,
+            "<add key=""SQLRenroVoDataSource"" value=""elsewhere"" /><add key=""ObservationLogPurgeDays"" value=""many"" />", "AppConfig_broken_*.json", AddressOf LoadBrokenConfiguration))
     End Sub
 
 End Class

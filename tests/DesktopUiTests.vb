@@ -150,19 +150,8 @@ Public Class DesktopUiTests
     <Fact>
     Public Sub BrokenConfigXmlIsMovedAsideAndDefaultsLoad()
         Dim file As String = CType(App.Configuration.Provider, Westwind.Utilities.Configuration.ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
-        Dim folder As String = IO.Path.GetDirectoryName(file)
-        Dim saved As String = If(IO.File.Exists(file), IO.File.ReadAllText(file), Nothing)
-        Dim broken As String = "<?xml version=""1.0""?><configuration><configSections><section name=""AppConfig"" type=""System.Configuration.NameValueSectionHandler,System,Version=1.0.3300.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"" /></configSections>" &
-            "<AppConfig><add key=""CoreEndpointName"" value=""elsewhere"" /><add key=""WindowState"" value=""sideways"" /></AppConfig></configuration>"
-        IO.File.WriteAllText(file, broken)
-        Try
-            Assert.Equal("netPipe_CoreUI", LicenceGate.InFreshDomain(AddressOf LoadTheUiConfiguration))
-            Dim moved As String = IO.Directory.GetFiles(folder, "config.OLD.*").Single()
-            Assert.Equal(broken, IO.File.ReadAllText(moved))
-            IO.File.Delete(moved)
-        Finally
-            If saved Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllText(file, saved)
-        End Try
+        Assert.Equal("netPipe_CoreUI", LicenceGate.WithBrokenConfiguration(file,
+            "<add key=""CoreEndpointName"" value=""elsewhere"" /><add key=""WindowState"" value=""sideways"" />", "config.OLD.*", AddressOf LoadTheUiConfiguration))
     End Sub
 
 End Class

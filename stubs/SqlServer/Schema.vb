@@ -25,7 +25,7 @@ Friend Class Schema
 
     Public ReadOnly Procedures As New Dictionary(Of String, ProcedureDefinition)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly m_Tables As New List(Of List(Of Token))
-    Private ReadOnly m_Created As New HashSet(Of String)
+    Private ReadOnly m_CreateLock As New Object
 
     Public Sub New(ByVal text As String)
         For Each batch As String In Regex.Split(text, "^\s*GO\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
@@ -102,7 +102,7 @@ Friend Class Schema
     ''' Opens the catalog's file, creating its tables first when the file is new.
     ''' </summary>
     Public Function OpenCatalog(ByVal file As String) As SqliteConnection
-        SyncLock m_Created
+        SyncLock m_CreateLock
             Dim isNew As Boolean = Not IO.File.Exists(file)
             ' WAL lets readers go on while a session's transaction writes; a writer waits up to
             ' ten seconds for another's transaction to end.

@@ -484,7 +484,7 @@ Friend Class SqlEngine
             Dim valueTokens = item.Skip(If(named, 2, 0)).Take(item.Count - If(named, 2, 0) - If(isOutput, 1, 0))
             args.Add(New Argument With {.Name = If(named, item(0).Text, ""), .Value = Scalar(valueTokens, variables)})
         Next
-        Dim outputs As Dictionary(Of String, Object) = RunProcedure(Rebuild(t.Take(nameEnd)), args, outcomes)
+        RunProcedure(Rebuild(t.Take(nameEnd)), args, outcomes)
         Return Nothing
     End Function
 
