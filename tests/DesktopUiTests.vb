@@ -4,8 +4,7 @@ Imports RenleTro.RenroVo.Mivivio.Core
 Imports RenroVo.Mivivio.CoreUI
 
 ''' <summary>
-''' The desktop UI under Xvfb, with the core service and the SQL Server stand-in running. Under
-''' Mono every DBManager call ends only when its duplex client's Close times out, about a minute.
+''' The desktop UI under Xvfb, with the core service and the SQL Server stand-in running.
 ''' </summary>
 <Collection("Core service")>
 Public Class DesktopUiTests
@@ -35,7 +34,7 @@ Public Class DesktopUiTests
                                   End Sub)
             UiThread.SetApartmentState(ApartmentState.STA)
             UiThread.Start()
-            Assert.True(shown.WaitOne(TimeSpan.FromMinutes(3)), "the window did not show")
+            Assert.True(shown.WaitOne(TimeSpan.FromMinutes(1)), "the window did not show")
         End Sub
 
         Public Function Act(Of T)(ByVal action As Func(Of T)) As T
@@ -69,8 +68,8 @@ Public Class DesktopUiTests
                 End Function)
         End Sub
 
-        Public Function Eventually(ByVal condition As Func(Of Boolean)) As Boolean
-            Dim until As Date = Date.Now.AddSeconds(30)
+        Public Function Eventually(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 30) As Boolean
+            Dim until As Date = Date.Now.AddSeconds(seconds)
             Do
                 If Act(condition) Then Return True
                 Thread.Sleep(200)
@@ -105,13 +104,33 @@ Public Class DesktopUiTests
         Assert.Equal(GetType(System.ComponentModel.LicenseException).Name, LicenceGate.InFreshDomain(AddressOf RunTheApplication))
     End Sub
 
+    ''' <summary>
+    ''' One column of the grid's rows, the new row left out.
+    ''' </summary>
+    Private Shared Function Rows(ByVal w As Window, ByVal grid As String, ByVal column As String) As List(Of String)
+        Return w.Act(Function() w.Grid(grid).Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(column).Value)).ToList())
+    End Function
+
     <Fact>
-    Public Sub MainWindowShowsTheLinkAndAddsStationsAndAntennas()
+    Public Sub MainWindowListsAndKeepsStationsAndAntennasAndShowsTheLink()
         Dim token As String = Db.AddStation("UIWIN1")
+        Db.Execute("INSERT INTO AntennaMaster (stationName, rfidAntennaId, rfidAntennaName, rfidAntenna, txthreshold, rxthreshold, isEnabled) VALUES ('UIWIN1', 1, 'Dock', '1', 30, -60, 1)")
         Using embedded As New EmbeddedCoreClient()
             embedded.SetStationStatus(token, New StationStatus With {.Status = "Ready"})
         End Using
+        Dim opened As Stopwatch = Stopwatch.StartNew()
         Using w As New Window()
+            Assert.InRange(opened.Elapsed.TotalSeconds, 0, 20)
+            Dim listed As List(Of String) = Rows(w, "Stations", "Name")
+            Assert.Equal(CInt(Db.Execute("SELECT COUNT(*) FROM StationMaster")), listed.Count)
+            Assert.Contains("UIWIN1", listed)
+            w.Act(Function()
+                      Dim view As DataGridView = w.Grid("Stations")
+                      view.CurrentCell = view.Rows(listed.IndexOf("UIWIN1")).Cells(0)
+                      Return True
+                  End Function)
+            Assert.Equal({"Dock"}, Rows(w, "Antennas", "PortalName"))
+
             Assert.True(w.Eventually(Function() w.Status("Connection") = "Connected"))
             Assert.True(w.Eventually(Function() w.Form.Controls.Find("Online", True).OfType(Of ListBox)().Single().Items.Cast(Of String)().Any(Function(s) s.StartsWith("UIWIN1"))))
             Assert.StartsWith("Database Open", w.Status("Databases"))
@@ -123,6 +142,35 @@ Public Class DesktopUiTests
             w.Enter("Antennas", 4, "Gate", 2, 30.5, -60, True)
             w.Click("SaveAntenna")
             Assert.Equal("Gate", Db.Execute("SELECT rfidAntennaName FROM AntennaMaster WHERE stationName = 'UIWIN2' AND rfidAntennaId = 4"))
+
+            w.Click("DeleteAntenna")
+            Assert.Empty(Rows(w, "Antennas", "PortalName"))
+            Assert.Equal(0, CInt(Db.Execute("SELECT COUNT(*) FROM AntennaMaster WHERE stationName = 'UIWIN2'")))
+            w.Click("DeleteStation")
+            Assert.DoesNotContain("UIWIN2", Rows(w, "Stations", "Name"))
+            Assert.Equal(0, CInt(Db.Execute("SELECT COUNT(*) FROM StationMaster WHERE Name = 'UIWIN2'")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheLinkNoticesTheServiceGoingAndComingBack()
+        Dim token As String = Db.AddStation("UIBACK")
+        Using w As New Window()
+            Assert.True(w.Eventually(Function() w.Status("Connection") = "Connected"))
+            ' The link polls every 15 s and its calls get as long under Mono.
+            MyServices.ServiceContainer.Stop()
+            Try
+                Assert.True(w.Eventually(Function() w.Status("Connection") = "Disconnected", 35))
+            Finally
+                Dim starter As New Thread(AddressOf MyServices.ServiceContainer.Start)
+                starter.Start()
+                starter.Join()
+            End Try
+            Assert.True(w.Eventually(Function() w.Status("Connection") = "Connected", 35))
+            Using embedded As New EmbeddedCoreClient()
+                embedded.SetStationStatus(token, New StationStatus With {.Status = "Back"})
+            End Using
+            Assert.True(w.Eventually(Function() w.Form.Controls.Find("Online", True).OfType(Of ListBox)().Single().Items.Cast(Of String)().Any(Function(s) s.StartsWith("UIBACK") AndAlso s.Contains("Back"))))
         End Using
     End Sub
 

@@ -37,6 +37,16 @@ Public Class CoreUIClient
         MyBase.New(callbackInstance, binding, remoteAddress)
     End Sub
 
+    ''' <summary>
+    ''' Under Mono the Close of an opened duplex channel waits on a receive loop that never ends it,
+    ''' until the close timeout throws; there the channel is aborted, which ends the session at once.
+    ''' </summary>
+    Public Shadows Sub Close()
+        If OnMono Then MyBase.Abort() Else MyBase.Close()
+    End Sub
+
+    Friend Shared ReadOnly OnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
     Public Sub Subscribe() Implements ICoreUIService.Subscribe
         MyBase.Channel.Subscribe()
     End Sub
@@ -292,11 +302,17 @@ Public Class CoreUIClientControl
                         LostConnectionHoldoff = PollMs
                     End If
 
-                    ' An exception from the keep-alive is logged below and the loop carries on. A
-                    ' channel no longer Opened is treated as a drop on the next pass.
+                    ' A failed keep-alive is a drop, and so is a channel no longer Opened on the next
+                    ' pass.
                     If System.Threading.WaitHandle.WaitAny(WaitHandles, LostConnectionHoldoff, False) = System.Threading.WaitHandle.WaitTimeout Then
                         If IsConnected Then
-                            RemoteService.GetVersion()
+                            ' Under Mono a channel whose transport has failed stays Opened, so a
+                            ' failed keep-alive counts as a drop.
+                            Try
+                                RemoteService.GetVersion()
+                            Catch ex As Exception
+                                Disconnect()
+                            End Try
                         End If
 
                     End If
@@ -316,6 +332,9 @@ Public Class CoreUIClientControl
     ''' </summary>
     Private Function TryConnect() As Boolean
         Try
+            ' Under Mono a call over a channel whose service has gone waits out the whole send
+            ' timeout, so the link's calls, the keep-alive among them, get one poll.
+            If CoreUIClient.OnMono Then RemoteService.InnerChannel.OperationTimeout = TimeSpan.FromMilliseconds(PollMs)
             RemoteService.Subscribe()
 
             Return True
