@@ -45,6 +45,17 @@ Public Class DesktopUiTests
             Return CType(Form.Controls.Find(name, True).Single(), DataGridView)
         End Function
 
+        ''' <summary>
+        ''' One column of the grid's rows, the new row left out.
+        ''' </summary>
+        Public Function Rows(ByVal grid As String, ByVal column As String) As List(Of String)
+            Return Act(Function() Me.Grid(grid).Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(column).Value)).ToList())
+        End Function
+
+        Public Function Online() As List(Of String)
+            Return Act(Function() Form.Controls.Find("Online", True).OfType(Of ListBox)().Single().Items.Cast(Of String)().ToList())
+        End Function
+
         Public Function Status(ByVal name As String) As String
             Return Act(Function() Form.Controls.OfType(Of StatusStrip)().Single().Items(name).Text)
         End Function
@@ -104,13 +115,6 @@ Public Class DesktopUiTests
         Assert.Equal(GetType(System.ComponentModel.LicenseException).Name, LicenceGate.InFreshDomain(AddressOf RunTheApplication))
     End Sub
 
-    ''' <summary>
-    ''' One column of the grid's rows, the new row left out.
-    ''' </summary>
-    Private Shared Function Rows(ByVal w As Window, ByVal grid As String, ByVal column As String) As List(Of String)
-        Return w.Act(Function() w.Grid(grid).Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(column).Value)).ToList())
-    End Function
-
     <Fact>
     Public Sub MainWindowListsAndKeepsStationsAndAntennasAndShowsTheLink()
         Dim token As String = Db.AddStation("UIWIN1")
@@ -121,7 +125,7 @@ Public Class DesktopUiTests
         Dim opened As Stopwatch = Stopwatch.StartNew()
         Using w As New Window()
             Assert.InRange(opened.Elapsed.TotalSeconds, 0, 20)
-            Dim listed As List(Of String) = Rows(w, "Stations", "Name")
+            Dim listed As List(Of String) = w.Rows("Stations", "Name")
             Assert.Equal(CInt(Db.Execute("SELECT COUNT(*) FROM StationMaster")), listed.Count)
             Assert.Contains("UIWIN1", listed)
             w.Act(Function()
@@ -129,10 +133,10 @@ Public Class DesktopUiTests
                       view.CurrentCell = view.Rows(listed.IndexOf("UIWIN1")).Cells(0)
                       Return True
                   End Function)
-            Assert.Equal({"Dock"}, Rows(w, "Antennas", "PortalName"))
+            Assert.Equal({"Dock"}, w.Rows("Antennas", "PortalName"))
 
             Assert.True(w.Eventually(Function() w.Status("Connection") = "Connected"))
-            Assert.True(w.Eventually(Function() w.Form.Controls.Find("Online", True).OfType(Of ListBox)().Single().Items.Cast(Of String)().Any(Function(s) s.StartsWith("UIWIN1"))))
+            Assert.True(w.Eventually(Function() w.Online().Any(Function(s) s.StartsWith("UIWIN1"))))
             Assert.StartsWith("Database Open", w.Status("Databases"))
 
             w.Enter("Stations", "UIWIN2", "Portal", "from the window", "ACT-UIWIN2", "", 1, 2, 3)
@@ -144,10 +148,10 @@ Public Class DesktopUiTests
             Assert.Equal("Gate", Db.Execute("SELECT rfidAntennaName FROM AntennaMaster WHERE stationName = 'UIWIN2' AND rfidAntennaId = 4"))
 
             w.Click("DeleteAntenna")
-            Assert.Empty(Rows(w, "Antennas", "PortalName"))
+            Assert.Empty(w.Rows("Antennas", "PortalName"))
             Assert.Equal(0, CInt(Db.Execute("SELECT COUNT(*) FROM AntennaMaster WHERE stationName = 'UIWIN2'")))
             w.Click("DeleteStation")
-            Assert.DoesNotContain("UIWIN2", Rows(w, "Stations", "Name"))
+            Assert.DoesNotContain("UIWIN2", w.Rows("Stations", "Name"))
             Assert.Equal(0, CInt(Db.Execute("SELECT COUNT(*) FROM StationMaster WHERE Name = 'UIWIN2'")))
         End Using
     End Sub
@@ -170,7 +174,7 @@ Public Class DesktopUiTests
             Using embedded As New EmbeddedCoreClient()
                 embedded.SetStationStatus(token, New StationStatus With {.Status = "Back"})
             End Using
-            Assert.True(w.Eventually(Function() w.Form.Controls.Find("Online", True).OfType(Of ListBox)().Single().Items.Cast(Of String)().Any(Function(s) s.StartsWith("UIBACK") AndAlso s.Contains("Back"))))
+            Assert.True(w.Eventually(Function() w.Online().Any(Function(s) s.StartsWith("UIBACK") AndAlso s.Contains("Back"))))
         End Using
     End Sub
 
@@ -182,7 +186,7 @@ Public Class DesktopUiTests
                 Assert.Equal("Stations could not be loaded", w.Status("Notice"))
                 Thread.Sleep(2000)
                 Assert.Equal("Disconnected", w.Status("Connection"))
-                Assert.Equal(0, w.Act(Function() w.Grid("Stations").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow)))
+                Assert.Empty(w.Rows("Stations", "Name"))
             End Using
         Finally
             Dim starter As New Thread(AddressOf MyServices.ServiceContainer.Start)

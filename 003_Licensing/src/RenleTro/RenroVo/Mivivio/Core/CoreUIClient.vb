@@ -302,8 +302,7 @@ Public Class CoreUIClientControl
                         LostConnectionHoldoff = PollMs
                     End If
 
-                    ' A failed keep-alive is a drop, and so is a channel no longer Opened on the next
-                    ' pass.
+                    ' A channel no longer Opened is treated as a drop on the next pass.
                     If System.Threading.WaitHandle.WaitAny(WaitHandles, LostConnectionHoldoff, False) = System.Threading.WaitHandle.WaitTimeout Then
                         If IsConnected Then
                             ' Under Mono a channel whose transport has failed stays Opened, so a
