@@ -68,6 +68,39 @@ Public Class ObservationStoreTests
         Store.RemovePallet(key)
         Assert.True(Store.HasNoPallets)
         Assert.False(Store.TryGetPalletBundles(key, stored))
+
+        ' A pallet stored without bundles is removed as well.
+        Dim alone As Pallet_Bundles = PalletWithBundles()
+        alone.BundleList.Clear()
+        Store.AddPalletBundles(alone)
+        Assert.True(Store.TryGetPalletBundles(key, stored))
+        Assert.Empty(stored.BundleList)
+        Store.RemovePallet(key)
+        Assert.True(Store.HasNoPallets)
+        Assert.False(Store.TryGetPalletBundles(key, stored))
+    End Sub
+
+    <Fact>
+    Public Sub APalletIsCountedOnlyOnceItsBundlesAreIn()
+        Dim pair As Pallet_Bundles = PalletWithBundles()
+        For i As Integer = 3 To 40
+            pair.BundleList.Add(New Bundle With {.ObservationTime = Date.Now, .RFIDEPC = "B" & i, .PalletEPC = PalletTag, .Portal = "1"})
+        Next
+        ' An uploader that reads the pallet as soon as it is counted.
+        Dim bundlesSeen As Integer = -1
+        Dim uploader As New Threading.Thread(
+            Sub()
+                Dim until As Date = Date.Now.AddSeconds(20)
+                While Store.HasNoPallets AndAlso Date.Now < until
+                End While
+                Dim key As String = Nothing
+                Dim stored As Pallet_Bundles = Nothing
+                If Store.TryGetPalletBundles(key, stored) Then bundlesSeen = stored.BundleList.Count
+            End Sub)
+        uploader.Start()
+        Store.AddPalletBundles(pair)
+        uploader.Join()
+        Assert.Equal(40, bundlesSeen)
     End Sub
 
     <Fact>

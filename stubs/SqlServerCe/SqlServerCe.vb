@@ -9,6 +9,8 @@ Imports Mono.Data.Sqlite
 Namespace System.Data.SqlServerCe
 
 Public Class SqlCeEngine
+    Implements IDisposable
+
     Private ReadOnly m_ConnectionString As String
 
     Public Sub New(ByVal connectionString As String)
@@ -22,6 +24,12 @@ Public Class SqlCeEngine
         Dim file As String = New SqliteConnectionStringBuilder(m_ConnectionString).DataSource
         If IO.File.Exists(file) Then Throw New InvalidOperationException("The database file already exists: " & file)
         SqliteConnection.CreateFile(file)
+    End Sub
+
+    ''' <summary>
+    ''' The engine holds nothing open between calls.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class
 

@@ -81,6 +81,9 @@ Namespace TagObservationStorage
         Private m_csReadyUnlock As ManualResetEvent
         Private m_lngUploadQueue As Integer = 0
         Private m_lngReadyQueue As Integer = 0
+        ' Held while a reader thread or the uploader changes the store and its counts, so no
+        ' change to a count is lost and each event stays in step with its rows.
+        Private ReadOnly m_QueueLock As New Object
 
         ''' <summary>
         ''' The store keeps its file, TagObservationStore.sdf, and a file with its version in
@@ -182,15 +185,17 @@ Namespace TagObservationStorage
         End Sub
 
         Public Sub AddObservationToLog(tagObservation As Observation)
-            If m_clsDatabase.InsertTagObservation(tagObservation) Then
-                AppLogger.LogMsg(LogLevel.DEBUG, "Stored observation")
-                ' On success the cached count is stepped by one rather than re-queried. On failure
-                ' it is re-read from the table, so any drift is corrected there.
-                ObservationQueue += 1
-            Else
-                AppLogger.LogMsg(LogLevel.ERROR, "Failed to insert observation: {0}", tagObservation)
-                ObservationQueue = m_clsDatabase.CountObservations()
-            End If
+            SyncLock m_QueueLock
+                If m_clsDatabase.InsertTagObservation(tagObservation) Then
+                    AppLogger.LogMsg(LogLevel.DEBUG, "Stored observation")
+                    ' On success the cached count is stepped by one rather than re-queried. On failure
+                    ' it is re-read from the table, so any drift is corrected there.
+                    ObservationQueue += 1
+                Else
+                    AppLogger.LogMsg(LogLevel.ERROR, "Failed to insert observation: {0}", tagObservation)
+                    ObservationQueue = m_clsDatabase.CountObservations()
+                End If
+            End SyncLock
         End Sub
 
         Public Sub AddPalletBundles(observation As Pallet_Bundles)
@@ -198,21 +203,23 @@ Namespace TagObservationStorage
             Dim fOK As Boolean
             ' The pallet row must be inserted first. Its RecordId identity is then read back by
             ' EPC and stamped as PalletId on each bundle before the bundle is inserted.
-            If m_clsDatabase.InsertPallet(observation.ThePallet) Then
-                fOK = m_clsDatabase.TryGetPalletId(observation.ThePallet.RFIDEPC, paletId)
-                AppLogger.LogMsg(LogLevel.DEBUG, "")
-                AppLogger.LogMsg(LogLevel.DEBUG, "Inserted pallet observation with Id {0}", paletId.ToString)
-                ' The pallet count rises, and the ready event is set, as soon as the pallet row is
-                ' in. The bundle rows are written after this.
-                PalletQueue += 1
-                For Each objBundle As Bundle In observation.BundleList
-                    objBundle.PalletId = paletId
-                    Call m_clsDatabase.InsertBundle(objBundle)
-                Next
-            Else
-                AppLogger.LogMsg(LogLevel.DEBUG, "Failed to insert pallet observation: {0}", observation.ThePallet.RFIDEPC)
-                PalletQueue = m_clsDatabase.CountPallets()
-            End If
+            SyncLock m_QueueLock
+                If m_clsDatabase.InsertPallet(observation.ThePallet) Then
+                    fOK = m_clsDatabase.TryGetPalletId(observation.ThePallet.RFIDEPC, paletId)
+                    AppLogger.LogMsg(LogLevel.DEBUG, "")
+                    AppLogger.LogMsg(LogLevel.DEBUG, "Inserted pallet observation with Id {0}", paletId.ToString)
+                    For Each objBundle As Bundle In observation.BundleList
+                        objBundle.PalletId = paletId
+                        Call m_clsDatabase.InsertBundle(objBundle)
+                    Next
+                    ' The pallet count rises, and the ready event is set, only once its bundle rows
+                    ' are in, so the uploader never reads a pallet without them.
+                    PalletQueue += 1
+                Else
+                    AppLogger.LogMsg(LogLevel.DEBUG, "Failed to insert pallet observation: {0}", observation.ThePallet.RFIDEPC)
+                    PalletQueue = m_clsDatabase.CountPallets()
+                End If
+            End SyncLock
         End Sub
 
         Public Function HasTag(ByVal strTag As String) As Boolean
@@ -264,30 +271,33 @@ Namespace TagObservationStorage
         End Function
 
         Public Sub RemoveObservation(identKey As Integer)
-            If m_clsDatabase.DeleteObservation(identKey) Then
-                ' IdentKey is the primary key, so at most one row goes. Zero rows means the
-                ' reading was already gone, and the count is re-read.
-                ObservationQueue -= 1
-            Else
-                AppLogger.LogMsg(LogLevel.ERROR, "Failed to delete observation: {0}", identKey)
-                ObservationQueue = m_clsDatabase.CountObservations()
-            End If
+            SyncLock m_QueueLock
+                If m_clsDatabase.DeleteObservation(identKey) Then
+                    ' IdentKey is the primary key, so at most one row goes. Zero rows means the
+                    ' reading was already gone, and the count is re-read.
+                    ObservationQueue -= 1
+                Else
+                    AppLogger.LogMsg(LogLevel.ERROR, "Failed to delete observation: {0}", identKey)
+                    ObservationQueue = m_clsDatabase.CountObservations()
+                End If
+            End SyncLock
         End Sub
 
         Public Sub RemovePallet(strPalletEPC As String)
             Dim fOK As Boolean = False
             ' Bundles are deleted before their pallet, so no BundleLog rows are left behind for a
-            ' pallet that is already gone. DeleteBundles reports success only when at least one
-            ' row was removed. A pallet with no bundle rows is therefore not deleted here, and the
-            ' count is re-read instead.
-            fOK = m_clsDatabase.DeleteBundles(strPalletEPC)
-            If fOK Then fOK = m_clsDatabase.DeletePallet(strPalletEPC)
-            If fOK Then
-                PalletQueue -= 1
-            Else
-                AppLogger.LogMsg(LogLevel.ERROR, "Failed to delete pallet: {0}", strPalletEPC)
-                PalletQueue = m_clsDatabase.CountPallets()
-            End If
+            ' pallet that is already gone. DeleteBundles succeeds when its statement runs, also
+            ' for a pallet with no bundle rows; only then is the pallet deleted.
+            SyncLock m_QueueLock
+                fOK = m_clsDatabase.DeleteBundles(strPalletEPC)
+                If fOK Then fOK = m_clsDatabase.DeletePallet(strPalletEPC)
+                If fOK Then
+                    PalletQueue -= 1
+                Else
+                    AppLogger.LogMsg(LogLevel.ERROR, "Failed to delete pallet: {0}", strPalletEPC)
+                    PalletQueue = m_clsDatabase.CountPallets()
+                End If
+            End SyncLock
         End Sub
 
         Private Property ObservationQueue As Integer
@@ -345,11 +355,12 @@ Namespace TagObservationStorage
                     strTables = New List(Of String)
                     ' The list is created before the query. On an exception it may be partly
                     ' filled, so use it only when True is returned.
-                    Dim tableList As IDataReader = Me.ExecuteQuery("SELECT table_name FROM information_schema.tables ORDER BY table_name")
-                    Do While tableList.Read()
-                        ' Returns the table name
-                        strTables.Add(SqlConnectionManager.GetStringValue(tableList("table_name"), "", True))
-                    Loop
+                    Using tableList As IDataReader = Me.ExecuteQuery("SELECT table_name FROM information_schema.tables ORDER BY table_name")
+                        Do While tableList.Read()
+                            ' Returns the table name
+                            strTables.Add(SqlConnectionManager.GetStringValue(tableList("table_name"), "", True))
+                        Loop
+                    End Using
                     Return True
                 Catch ex As Exception
                     AppLogger.LogMsg(LogLevel.ERROR, "", ex)
@@ -377,6 +388,7 @@ Namespace TagObservationStorage
                 Dim strTables As List(Of String) = Nothing
                 If Not Me.IsOpen Then Return False
                 If Me.ListTables(strTables) Then
+                    fOK = True
                     ' Only tables missing by name are created. An existing table is never altered,
                     ' so column changes in the DDL do not reach a store file that already exists.
                     ' Keys must match table names as information_schema reports them.
@@ -408,17 +420,19 @@ Namespace TagObservationStorage
                         Directory.CreateDirectory(_local)
                     End If
 
-                    Dim _engine As New SqlServerCe.SqlCeEngine(strConnectionString)
-                    _engine.CreateDatabase()
+                    Using _engine As New SqlServerCe.SqlCeEngine(strConnectionString)
+                        _engine.CreateDatabase()
+                    End Using
 
                     ' Tables are built on a separate connection, which is closed before OpenStore
-                    ' opens the store through m_clsDatabase.
-                    Dim _connection As New SqlServerCe.SqlCeConnection(strConnectionString)
-                    _connection.Open()
+                    ' opens the store through m_clsDatabase, also when building them fails.
+                    Using _connection As New SqlServerCe.SqlCeConnection(strConnectionString)
+                        _connection.Open()
 
-                    CreateAllTables(_connection)
+                        CreateAllTables(_connection)
 
-                    _connection.Close()
+                        _connection.Close()
+                    End Using
 
                     Return True
                 Catch ex As Exception
@@ -433,9 +447,10 @@ Namespace TagObservationStorage
                         ' Each statement has its own Try, so one failing CREATE TABLE does not
                         ' stop the tables after it.
                         Try
-                            Dim _Command As SqlServerCe.SqlCeCommand = connection.CreateCommand
-                            _Command.CommandText = strItem
-                            _Command.ExecuteNonQuery()
+                            Using _Command As SqlServerCe.SqlCeCommand = connection.CreateCommand
+                                _Command.CommandText = strItem
+                                _Command.ExecuteNonQuery()
+                            End Using
                         Catch ex As Exception
                             AppLogger.LogMsg(LogLevel.ERROR, "", ex)
                         End Try
@@ -683,9 +698,9 @@ Namespace TagObservationStorage
             Public Function DeleteBundles(ByVal strPalletEPC As String) As Boolean
                 Try
                     Dim strSQL As String = String.Format("DELETE FROM BundleLog WHERE PalletEPC = {0}", AsValueString(strPalletEPC, 60, True))
-                    ' Success needs at least one deleted row. A pallet whose bundles are already
-                    ' gone returns False.
-                    Return (Me.ExecuteNonQuery(strSQL) > 0)
+                    ' Success needs the statement to run, not a deleted row: a pallet whose bundles
+                    ' are already gone, or that had none, returns True.
+                    Return (Me.ExecuteNonQuery(strSQL) >= 0)
                 Catch ex As Exception
                     AppLogger.LogMsg(LogLevel.ERROR, "", ex)
                 End Try
