@@ -47,6 +47,8 @@ Public Class CoreServiceTests
         Dim token As String = Db.AddStation("OPS1")
         Db.Execute("INSERT INTO AntennaMaster (stationName, rfidAntennaId, rfidAntennaName, rfidAntenna, txthreshold, rxthreshold, isEnabled, timeStamp) VALUES (@p0, 2, 'Dock door', '3', 27.5, -70, 1, @p1)", "OPS1", Date.Now)
         Db.Execute("INSERT INTO Observation (ObsTime, EPCData, Portal, LocationName, Antenna, ObservationType, ErrorCode) VALUES (@p0, '3074257BF7194E4000001A85', '1', 'OPS1', 2, '1', 0)", Date.Now)
+        ' A later read whose portal was not recorded.
+        Db.Execute("INSERT INTO Observation (ObsTime, EPCData, Portal, LocationName, Antenna, ObservationType, ErrorCode) VALUES (@p0, '3074257BF7194E4000001A86', NULL, 'OPS1', 2, '1', 0)", Date.Now.AddMinutes(1))
         Dim station As ICoreService = Db.StationService(New TagReadRecorder())
         Using embedded As New EmbeddedCoreClient()
             Dim status As CoreResponse = station.SetStationStatus(token, New StationStatus With {.Status = "Reading"})
@@ -62,7 +64,8 @@ Public Class CoreServiceTests
 
             Dim activity As RFIDTagReadInfoResponse = station.GetStationActivity(token, "OPS1")
             Assert.False(activity.IsError, activity.ErrMsg)
-            Assert.Equal("3074257BF7194E4000001A85", activity.RFIDTagReadInfoList.Single().EPCData)
+            Assert.Equal({"3074257BF7194E4000001A85", "3074257BF7194E4000001A86"}, activity.RFIDTagReadInfoList.Select(Function(r) r.EPCData).ToArray())
+            Assert.Equal(0, activity.RFIDTagReadInfoList(1).Portal)
 
             station.StationLogOff(token)
             Assert.Equal(0, CInt(Db.Execute("SELECT COUNT(*) FROM StationMaster WHERE Name = 'OPS1' AND AuthToken IS NOT NULL")))

@@ -48,8 +48,12 @@ Public Class DataOperationTests
         Assert.True(Recorder.Arrived.WaitOne(10000))
         Assert.Equal(Tag3, Recorder.Reads.Last().EPCData)
         Station.Unsubscribe()
-        Assert.False(Station.LogInitialization(Token, Read(Tag3)).IsError)
-        Assert.Equal(2, Count("SELECT COUNT(*) FROM Observation WHERE LocationName = @p0", Name))
+        ' A NetPack read of an asset already seen here only moves its 'last seen' time.
+        Dim again As Observation = Read(Tag3)
+        again.ObservationTime = Date.Now.AddMinutes(5)
+        Assert.False(Station.LogInitialization(Token, again).IsError)
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM Observation WHERE LocationName = @p0", Name))
+        Assert.Equal(again.ObservationTime.ToString("s"), CDate(Db.Execute("SELECT ObsTime FROM Observation WHERE LocationName = @p0", Name)).ToString("s"))
     End Sub
 
     <Fact>
@@ -59,16 +63,24 @@ Public Class DataOperationTests
         Db.Execute("INSERT INTO Bundle (epc) VALUES (@p0)", Tag1)
         Assert.False(Station.LogObservation(Token, Read(Tag1)).IsError)
         Assert.Equal(1, Count("SELECT COUNT(*) FROM tblobservationrecords WHERE epc_data = @p0", Tag1))
+        Dim palletRead As Observation = Read(Tag1)
+        palletRead.ObsType = Observation.ObservationType.Pallet
+        Assert.False(Station.LogObservation(Token, palletRead).IsError)
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM tblpalletobservationrecords WHERE epc_data = @p0", Tag1))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM tblobservationrecords WHERE epc_data = @p0", Tag1))
         Db.Execute("DELETE FROM Bundle WHERE epc = @p0", Tag1)
     End Sub
 
     <Fact>
-    Public Sub FailedStepsRollTheWholeObservationBack()
-        ' Filter value 6 runs a SELECT with ExecuteNonQuery (given SQL), which never counts as
-        ' stored, so the transaction is rolled back.
-        Dim response As CoreResponse = Station.LogObservation(Token, Read(Tag6))
-        Assert.Equal(ErrorCode.NO_DATABASE_CONNECTION, response.ErrCode)
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM Observation WHERE EPCData = @p0", Tag6))
+    Public Sub FilterValueSixRegistersThePalletTagAndLogsItsRead()
+        Assert.False(Station.LogObservation(Token, Read(Tag6)).IsError)
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM Observation WHERE EPCData = @p0 AND LocationName = @p1", Tag6, Name))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM Pallet WHERE RFIDTID = @p0", Tag6))
+        Assert.True(Count("SELECT COUNT(*) FROM OBSERVATIONS WHERE RFID_EPC = @p0 AND STATUS = 'Seen'", Tag6) > 0)
+    End Sub
+
+    <Fact>
+    Public Sub BadReadsAndUnknownTokensAreRefused()
         Dim notATag As Observation = Read(Tag3)
         notATag.EPCData = "1234"
         Assert.Equal(ErrorCode.UNEXPECTED, Station.LogObservation(Token, notATag).ErrCode)
@@ -76,12 +88,16 @@ Public Class DataOperationTests
     End Sub
 
     <Fact>
-    Public Sub PalletWithBundlesIsRolledBackByTheGivenSql()
-        Dim bundle As New Bundle With {.ObservationTime = Date.Now, .RFIDEPC = Tag1, .Portal = "1"}
-        Dim pallet As New Pallet With {.ObservationTime = Date.Now, .RFIDEPC = Tag6, .Portal = "1"}
+    Public Sub StoresAPalletWithItsBundlesTogether()
+        Const PalletTag As String = "30D4257BF7194E4000001A86"
+        Const BundleTag As String = "3034257BF7194E4000001A86"
+        Dim bundle As New Bundle With {.ObservationTime = Date.Now, .RFIDEPC = BundleTag, .Portal = "1"}
+        Dim pallet As New Pallet With {.ObservationTime = Date.Now, .RFIDEPC = PalletTag, .Portal = "1"}
         Dim pair As New Pallet_Bundles With {.ThePallet = pallet, .BundleList = New List(Of Bundle) From {bundle}}
-        Assert.True(Station.PalletBundleAssocInsert(Token, pair).IsError)
-        Assert.Equal(0, Count("SELECT COUNT(*) FROM Observation WHERE EPCData = @p0", Tag6))
+        Assert.False(Station.PalletBundleAssocInsert(Token, pair).IsError)
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM Observation WHERE EPCData = @p0", PalletTag))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM OBSERVATIONS WHERE RFID_EPC = @p0", PalletTag))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM tblphysicalobservationlog WHERE epc_data = @p0", BundleTag))
     End Sub
 
     <Fact>
@@ -90,8 +106,10 @@ Public Class DataOperationTests
             .BundleList = New List(Of Bundle) From {New Bundle With {.RFIDEPC = "B77-1"}, New Bundle With {.RFIDEPC = "B77-2"}}}
         Assert.False(Station.Bundles_UpdatePallets(Token, pair).IsError)
         Assert.Equal(2, Count("SELECT COUNT(*) FROM tblreadtrackrecords WHERE tracknumber = '77'"))
-        ' The given SQL names the column key unbracketed, which SQL Server refuses.
-        Assert.Equal(ErrorCode.GeneralDatabaseError, Station.Bundles_Delete(Token, 1UL).ErrCode)
+        Dim key As Long = CLng(Db.Execute("INSERT INTO tblreadlinkrecords (epc_data, linkid) VALUES ('B77-1', 'L77'); SELECT MAX([key]) FROM tblreadlinkrecords"))
+        Assert.False(Station.Bundles_Delete(Token, CULng(key)).IsError)
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM tblreadlinkrecords WHERE [key] = @p0", key))
+        Assert.Equal(ErrorCode.GeneralDatabaseError, Station.Bundles_Delete(Token, CULng(key)).ErrCode)
     End Sub
 
     <Fact>
@@ -119,15 +137,17 @@ Public Class DataOperationTests
     <Fact>
     Public Sub StoresUpdatesAndFindsProducts()
         Dim gtin As Long = 90000000000000L + CLng(New Random().Next(1000000))
-        Dim product As New Product(614141, gtin, 0, 0, "Widget", "SKU-" & gtin) With {.DateAvailableforReuse = Date.Today, .LastModifiedDate = Date.Today, .Height = 1.25D, .IsVariable = "N"c}
+        ' A ten-digit company prefix, beyond the Integer range.
+        Dim product As New Product(3000000000L, gtin, 0, 0, "Widget", "SKU-" & gtin) With {.DateAvailableforReuse = Date.Today, .LastModifiedDate = Date.Today, .Height = 1.25D, .IsVariable = "N"c}
         Assert.False(Station.Product_Insert(Token, product).IsError)
         Dim stored As Product = Station.Products_GetByGTIN(Token, gtin).ProductList.Single()
         Assert.Equal(1.25D, stored.Height)
+        Assert.Equal(3000000000L, stored.CompanyPrefix)
         Assert.Equal(stored.RecordId, Station.Products_GetBySKU(Token, "SKU-" & gtin).ProductList.Single().RecordId)
         stored.ProductDescription = "Better widget"
         Assert.False(Station.Product_Update(Token, stored).IsError)
         Assert.Equal("Better widget", Station.Products_GetByRecordId(Token, stored.RecordId).ProductList.Single().ProductDescription)
-        Assert.Contains(Station.Products_GetALL(Token).ProductList, Function(p) p.GTIN = gtin)
+        Assert.Contains(Station.Products_GetALL(Token).ProductList, Function(p) p.GTIN = gtin AndAlso p.CompanyPrefix = 3000000000L)
         ' Without its dates the product can't be stored: the insert is rolled back and says so.
         Assert.True(Station.Product_Insert(Token, New Product(614141, gtin + 1, 0, 0, "No dates", "SKU-X")).IsError)
         Assert.Equal(0, Count("SELECT COUNT(*) FROM Product WHERE GTIN = @p0", gtin + 1))
@@ -178,6 +198,24 @@ Public Class DataOperationTests
         Using connection As New SqlConnection(Db.ConnectionString)
             Assert.True(DBPurgeManager.PurgeTable(connection, sql, 2, cutoff))
         End Using
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM ObservationLog WHERE RFIDEPC = 'old'"))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM ObservationLog WHERE RFIDEPC = 'recent'"))
+
+        ' The service's own purge, woken as its timer would, runs whatever the log level.
+        Db.Execute("INSERT INTO ObservationLog (ObservationTime, RFIDEPC) VALUES (@p0, 'old')", cutoff.AddDays(-1))
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim purge As Object = GetType(MyServices.ServiceContainer).GetField("Purge", flags).GetValue(Nothing)
+        Dim threshold As RenleTro.Logger.LogLevel = RenleTro.Logger.AppLogger.Threshold
+        RenleTro.Logger.AppLogger.Threshold = RenleTro.Logger.LogLevel.Warning
+        Try
+            CType(GetType(DBPurgeManager).GetField("PurgeSignal", flags).GetValue(purge), Threading.AutoResetEvent).Set()
+            Dim until As Date = Date.Now.AddSeconds(10)
+            While Count("SELECT COUNT(*) FROM ObservationLog WHERE RFIDEPC = 'old'") > 0 AndAlso Date.Now < until
+                Threading.Thread.Sleep(100)
+            End While
+        Finally
+            RenleTro.Logger.AppLogger.Threshold = threshold
+        End Try
         Assert.Equal(0, Count("SELECT COUNT(*) FROM ObservationLog WHERE RFIDEPC = 'old'"))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM ObservationLog WHERE RFIDEPC = 'recent'"))
     End Sub

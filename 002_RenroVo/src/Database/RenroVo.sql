@@ -117,9 +117,33 @@ CREATE TABLE tblreadlinkrecords (
     last_read_time datetime NULL
 );
 
+CREATE TABLE tblpalletobservationrecords (
+    midprocid int NULL,
+    obs nvarchar(50) NULL,
+    status nvarchar(50) NULL,
+    epc_data nvarchar(37) NULL,
+    zserialized_tid nvarchar(50) NULL,
+    zdbupdtime datetime NULL,
+    pallet_epc nvarchar(37) NULL
+);
+
 CREATE TABLE OBSERVATIONS (
     OBSERVATIONID bigint IDENTITY(1,1) PRIMARY KEY,
-    RFID_EPC nvarchar(37) NULL
+    FILTER smallint NULL,
+    COMPANY_PREFIX bigint NULL,
+    ITEM_REFERENCE bigint NULL,
+    SERIAL_NUMBER bigint NULL,
+    PLANT smallint NULL,
+    LINE smallint NULL,
+    YEAR smallint NULL,
+    DOY smallint NULL,
+    REFERENCE_NUMBER smallint NULL,
+    OBSERVATIONTIME datetime NULL,
+    TYPE nvarchar(50) NULL,
+    STATUS nvarchar(50) NULL,
+    RFID_EPC nvarchar(37) NULL,
+    RFID_TID nvarchar(50) NULL,
+    APPLICATIONTIME datetime NULL
 );
 
 -- Pallets and the bundles on them.
@@ -165,7 +189,7 @@ CREATE TABLE pickeducbundleversions (
 -- Products and the lookup table.
 CREATE TABLE Product (
     RecordId int IDENTITY(1,1) PRIMARY KEY,
-    CompanyPrefix int NULL,
+    CompanyPrefix bigint NULL,
     GTIN bigint NULL,
     GTIN12 bigint NULL,
     GTIN13 bigint NULL,
@@ -287,6 +311,25 @@ BEGIN
 END
 GO
 
+-- A NetPack read: an asset already seen at this station only gets its 'last seen' time, any
+-- other is inserted as by bt.InsertObservation.
+CREATE PROCEDURE bt.InsertOrUpdateLastSeenExistingAsset @SGTINFilterValue smallint, @CompanyPrefix bigint, @ItemReference bigint, @SerialNumber bigint,
+    @AssetPlant smallint, @AssetLine smallint, @AssetYear smallint, @AssetDOY smallint, @AssetReference smallint,
+    @EPC nvarchar(37), @PortalName nvarchar(18), @LocationName nvarchar(20), @Antenna int, @ObservationType nvarchar(5),
+    @ErrorCode int, @Code1 nvarchar(50), @ObsTime datetime, @EPCData nvarchar(37), @SerializedTID nvarchar(50)
+AS
+BEGIN
+    UPDATE dbo.Observation SET ObsTime = @ObsTime WHERE EPCData = @EPCData AND LocationName = @LocationName;
+    INSERT INTO dbo.Observation (ObsTime, EPCData, SerializedTID, SGTINFilterValue, CompanyPrefix, ItemReference, SerialNumber,
+        AssetPlant, AssetLine, AssetYear, AssetDOY, AssetReference, Portal, LocationName, Antenna, ObservationType, ErrorCode,
+        Code1, PalletEPC)
+    SELECT @ObsTime, @EPCData, @SerializedTID, @SGTINFilterValue, @CompanyPrefix, @ItemReference, @SerialNumber,
+        @AssetPlant, @AssetLine, @AssetYear, @AssetDOY, @AssetReference, @PortalName, @LocationName, @Antenna, @ObservationType,
+        @ErrorCode, @Code1, @EPC
+    WHERE NOT EXISTS (SELECT 1 FROM dbo.Observation WHERE EPCData = @EPCData AND LocationName = @LocationName);
+END
+GO
+
 -- Adds the pallet the tag names unless it is known, and gives its id.
 CREATE PROCEDURE AddNewPallet @RFIDTID nvarchar(50)
 AS
@@ -313,7 +356,7 @@ END
 GO
 
 CREATE PROCEDURE AddProduct
-    @CompanyPrefix int, @GTIN bigint, @GTIN12 bigint, @GTIN13 bigint,
+    @CompanyPrefix bigint, @GTIN bigint, @GTIN12 bigint, @GTIN13 bigint,
     @BrandName nvarchar(50), @Brand1Language nvarchar(10), @ProductDescription nvarchar(100), @Desc1Language nvarchar(10),
     @ProductIndustry nvarchar(50), @PackagingLevel nvarchar(50), @IsVariable nchar(1), @IsPurchasable nchar(1),
     @StatusLabel nvarchar(50), @DateAvailableforReuse datetime, @Height decimal(18,4), @Width decimal(18,4),
@@ -348,7 +391,7 @@ END
 GO
 
 CREATE PROCEDURE p_UpdateProduct @RecordID int,
-    @CompanyPrefix int, @GTIN bigint, @GTIN12 bigint, @GTIN13 bigint,
+    @CompanyPrefix bigint, @GTIN bigint, @GTIN12 bigint, @GTIN13 bigint,
     @BrandName nvarchar(50), @Brand1Language nvarchar(10), @ProductDescription nvarchar(100), @Desc1Language nvarchar(10),
     @ProductIndustry nvarchar(50), @PackagingLevel nvarchar(50), @IsVariable nchar(1), @IsPurchasable nchar(1),
     @StatusLabel nvarchar(50), @DateAvailableforReuse datetime, @Height decimal(18,4), @Width decimal(18,4),

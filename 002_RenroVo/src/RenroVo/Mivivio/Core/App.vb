@@ -30,7 +30,7 @@ Public Class App
                 File.Move(configFileName, newConfigFileName)
                 Configuration = New AppConfig()
                 Configuration.Initialize()
-                AppLogger.LogMsgUncond(LogLevel.Info, "Existing configuration failed, reloading defaults. Broken config moved to {0}.", ex)
+                AppLogger.LogMsgUncond(LogLevel.Info, "Existing configuration failed, reloading defaults. Broken config moved to {0}.", newConfigFileName, ex)
             End Try
 
         End If

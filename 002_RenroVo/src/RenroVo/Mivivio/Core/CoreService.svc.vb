@@ -141,13 +141,13 @@ Partial Public Class RenroVoCoreService
                         End If
                         If bOK = True Then
                             Try
-                                ' If the commit throws, a rollback is attempted. If that also
-                                ' throws, both errors are only logged and the method still returns
-                                ' normally.
+                                ' If the commit throws, the response reports it and a rollback is
+                                ' attempted. A failed rollback is only logged.
                                 tSQLTransaction.Commit()
                                 retval.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "InternalProduct_Insert() ERROR during 'COMMIT' data to table 'Product': {0}", ex.Message)
+                                retval.SetError(ErrorCode.Internal_SP_ResultError, ex.Message)
                                 Try
                                     bOK = False
                                     tSQLTransaction.Rollback()
@@ -157,8 +157,8 @@ Partial Public Class RenroVoCoreService
                             End Try
                         Else
                             Try
-                                tSQLTransaction.Rollback()
                                 retval.SetError(ErrorCode.Internal_SP_ResultError, retval.ErrMsg)
+                                tSQLTransaction.Rollback()
                             Catch exRB As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "InternalProduct_Insert() ERROR trying to 'Roll Back' data changess: {0}", exRB.Message)
                             End Try
@@ -178,7 +178,7 @@ Partial Public Class RenroVoCoreService
         End Using
 
         lnsw.Stop()
-        AppLogger.LogMsg(LogLevel.Debug, "{0}----: InternalProduct_Insert() execution took {1}ms ", DateTime.Now.ToString, "***", msgMark, lnsw.ElapsedMilliseconds.ToString)
+        AppLogger.LogMsg(LogLevel.Debug, "{2}----: InternalProduct_Insert() execution took {3}ms ", DateTime.Now.ToString, "***", msgMark, lnsw.ElapsedMilliseconds.ToString)
         ' CurrentTime is stamped after the transaction has finished, so it is the server time at
         ' reply, not at request.
         retval.CurrentTime = DateTime.Now
@@ -236,6 +236,7 @@ Partial Public Class RenroVoCoreService
                                 retval.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "InternalProduct_Update() ERROR during 'COMMIT' data to table 'Product': {0}", ex.Message)
+                                retval.SetError(ErrorCode.Internal_SP_ResultError, ex.Message)
                                 Try
                                     bOK = False
                                     tSQLTransaction.Rollback()
@@ -245,10 +246,10 @@ Partial Public Class RenroVoCoreService
                             End Try
                         Else
                             Try
-                                tSQLTransaction.Rollback()
-                                ' This runs only when the rollback call itself succeeds, because
-                                ' it sits after Rollback inside the same Try.
+                                ' Set before the rollback, so a rollback that throws still leaves
+                                ' the error in the response.
                                 retval.SetError(ErrorCode.Internal_SP_ResultError, sErrMsg)
+                                tSQLTransaction.Rollback()
                             Catch exRB As Exception
                                 AppLogger.LogMsg(LogLevel.Error, "InternalProduct_Update() ERROR trying to 'Roll Back' data changess: {0}", exRB.Message)
                             End Try
@@ -264,7 +265,7 @@ Partial Public Class RenroVoCoreService
         End Using
 
         lnsw.Stop()
-        AppLogger.LogMsg(LogLevel.Debug, "{0}----: InternalProduct_Update() execution took {1}ms ", DateTime.Now.ToString, "***", msgMark, lnsw.ElapsedMilliseconds.ToString)
+        AppLogger.LogMsg(LogLevel.Debug, "{2}----: InternalProduct_Update() execution took {3}ms ", DateTime.Now.ToString, "***", msgMark, lnsw.ElapsedMilliseconds.ToString)
         retval.CurrentTime = DateTime.Now
         Return retval
     End Function
@@ -432,7 +433,7 @@ Partial Public Class RenroVoCoreService
                         retval.SetError(MyStation.ErrCode, MyStation.ErrMsg)
                     Else
                         'station is authorised
-                        RaiseEvent ClientTransactionReceived(MyStation, "Products_GetBySKU")
+                        RaiseEvent ClientTransactionReceived(MyStation, "Products_GetByGTIN")
 
                         ' GTIN arrives as a Long, so a 14 digit GTIN fits well under
                         ' Long.MaxValue, but leading zeros are gone: 00012345678905 arrives here
@@ -452,7 +453,7 @@ Partial Public Class RenroVoCoreService
         End Using
 
         lnsw.Stop()
-        AppLogger.LogMsg(LogLevel.Debug, "{0}----: InternalProducts_GetBySKU() execution took {1}ms ", msgMark, lnsw.ElapsedMilliseconds.ToString)
+        AppLogger.LogMsg(LogLevel.Debug, "{0}----: InternalProducts_GetByGTIN() execution took {1}ms ", msgMark, lnsw.ElapsedMilliseconds.ToString)
 
         Return retval
     End Function

@@ -88,7 +88,7 @@ Namespace RenroVo.Mivivio.Core
 
         Private Sub RunPurge()
 
-            If (AppLogger.WillLog(LogLevel.Information)) Then
+            If (Not IsPurging) Then
                 PurgeDoneSignal.Reset()
                 IsPurging = True
                 Using oConn = New SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())

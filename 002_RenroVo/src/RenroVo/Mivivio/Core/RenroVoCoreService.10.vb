@@ -50,10 +50,7 @@ Partial Public Class RenroVoCoreService
                         ' whole load. The same mapping is repeated in LoadProductsById and both
                         ' must change together.
                         p.RecordId = SqlConnectionManager.GetIntegerValue(reader("RecordID"), 0)
-                        ' CInt throws OverflowException when the stored value is above
-                        ' 2,147,483,647, for example a prefix of 3000000000. That ends the load at
-                        ' this row instead of skipping it.
-                        p.CompanyPrefix = CInt(SqlConnectionManager.GetLongValue(reader("companyPrefix"), 0))
+                        p.CompanyPrefix = SqlConnectionManager.GetLongValue(reader("companyPrefix"), 0)
                         p.GTIN = SqlConnectionManager.GetLongValue(reader("gtin"), 0)
                         p.GTIN12 = SqlConnectionManager.GetLongValue(reader("gtin12"), 0)
                         p.GTIN13 = SqlConnectionManager.GetLongValue(reader("gtin13"), 0)
@@ -116,7 +113,10 @@ Partial Public Class RenroVoCoreService
         Catch ex As Exception
 
             ' Only the exception message is logged, not the stack trace or the brandGroup value
-            ' that was queried.
+            ' that was queried. A failure after some rows still gives False, with the message in
+            ' status.
+            LoadProductsByCode = False
+            status = ex.Message
             AppLogger.LogMsg(LogLevel.Err, My.Resources.GtProductsServiceErrorExecutingSql, ex.Message)
         End Try
 
@@ -159,9 +159,7 @@ Partial Public Class RenroVoCoreService
                         ' SelectProductsByBrandFamily. Keep this block identical to the one in
                         ' LoadProductsByCode so both keys return the same Product shape.
                         p.RecordId = SqlConnectionManager.GetIntegerValue(reader("RecordID"), 0)
-                        ' CInt throws OverflowException for stored values above 2,147,483,647,
-                        ' which ends the load at this row.
-                        p.CompanyPrefix = CInt(SqlConnectionManager.GetLongValue(reader("companyPrefix"), 0))
+                        p.CompanyPrefix = SqlConnectionManager.GetLongValue(reader("companyPrefix"), 0)
                         p.GTIN = SqlConnectionManager.GetLongValue(reader("gtin"), 0)
                         p.GTIN12 = SqlConnectionManager.GetLongValue(reader("gtin12"), 0)
                         p.GTIN13 = SqlConnectionManager.GetLongValue(reader("gtin13"), 0)
@@ -223,7 +221,9 @@ Partial Public Class RenroVoCoreService
         Catch ex As Exception
 
             ' Only the exception message is logged, not the stack trace or the brandFamilyId that
-            ' was queried.
+            ' was queried. A failure after some rows still gives False, with the message in status.
+            LoadProductsById = False
+            status = ex.Message
             AppLogger.LogMsg(LogLevel.Err, My.Resources.GtProductsServiceErrorExecutingSql, ex.Message)
         End Try
 

@@ -24,9 +24,7 @@ Partial Public Class RenroVoCoreService
                     While reader.Read()
                         Dim p As New Product
                         p.RecordId = GetIntegerValue(reader("RecordId"), 0)
-                        ' CInt throws on a prefix outside the Integer range. The Catch below turns
-                        ' that into a logged warning, and the load stops at that row.
-                        p.CompanyPrefix = CInt(GetLongValue(reader("CompanyPrefix"), 0L))
+                        p.CompanyPrefix = GetLongValue(reader("CompanyPrefix"), 0L)
                         p.GTIN = GetLongValue(reader("GTIN"), 0L)
                         p.GTIN12 = GetLongValue(reader("GTIN12"), 0L)
                         p.GTIN13 = GetLongValue(reader("GTIN13"), 0L)
@@ -116,7 +114,7 @@ Partial Public Class RenroVoCoreService
         Catch ex As Exception
             result = False
             errorMsg = ex.Message
-            LogMsg(LogLevel.Error, "Failed to execute executeInsertTableMaster [{0}]", master.ToString(), ex.Message)
+            LogMsg(LogLevel.Error, "Failed to execute executeInsertTableMaster [{0}]: {1}", master.ToString(), ex.Message)
         End Try
         Return result
     End Function

@@ -84,8 +84,8 @@ Partial Public Class RenroVoCoreService
 	End Function
 
 	Private Shared Function FetchStation(ByVal dbconn As SqlClient.SqlConnection, ByVal AuthToken As String) As StationMaster
-		' This error record is what the caller gets if the query throws, since the catch only
-		' logs.
+		' A query that throws is reported as SQLError, as in FindStation, even when a row was
+		' already read into the record.
 		Dim FunctionReturnValue As New StationMaster(ErrorCode.ParameterError, "SP_GetStationMasterByNameSQL(): Parameter Error")
 		Try
 			Using cmd As SqlClient.SqlCommand = dbconn.CreateCommand()
@@ -116,6 +116,7 @@ Partial Public Class RenroVoCoreService
 			End Using
 		Catch ex As Exception
 			AppLogger.LogMsg(LogLevel.TechnicalError, "SP_GetStationMasterByIPAddressSQL() caught exception: {0}", ex)
+			FunctionReturnValue.SetError(ErrorCode.SQLError, ex.Message)
 		End Try
 		Return FunctionReturnValue
 	End Function

@@ -81,10 +81,10 @@ Namespace RenroVo.Mivivio.Core
                                 ' Filter value 1 looks the tag up with TryGetPalletIdByCode, and
                                 ' filter value 6 with TryQueryLongValue. An id above zero means
                                 ' the tag is already stored, so only a record is added; otherwise
-                                ' a full insert runs. For 1 and 6 the result here replaces the
-                                ' SaveObservation result in goodToGo. Any other filter value keeps
-                                ' it.
-                                If ObsSGTIN96 IsNot Nothing Then
+                                ' a full insert runs. For 1 and 6 these steps run only after a
+                                ' successful SaveObservation, and their result then replaces it in
+                                ' goodToGo. Any other filter value keeps it.
+                                If goodToGo AndAlso ObsSGTIN96 IsNot Nothing Then
                                     If ObsSGTIN96.FilterValue = 1 Then
                                         Dim SGTIN96TagId As Long = 0
                                         ' The hex string of the parsed tag is the lookup key. The
@@ -121,6 +121,7 @@ Namespace RenroVo.Mivivio.Core
                                         GoTo Tail
                                     Catch ex As Exception
                                         AppLogger.LogMsg(LogLevel.Error, "Commit Transaction Error ({0})", ex.Message)
+                                        Response.SetError(ErrorCode.NO_DATABASE_CONNECTION, ex.Message)
                                         Try
                                             goodToGo = False
                                             ' goodToGo is cleared before the rollback attempt, so
@@ -255,6 +256,7 @@ Tail:
                         GoTo Tail
                     Catch ex As Exception
                         AppLogger.LogMsg(LogLevel.Error, "Commit Transaction Error ({0})", ex.Message)
+                        Response.SetError(ErrorCode.NO_DATABASE_CONNECTION, ex.Message)
                         Try
                             goodToGo = False
                             newTrans.Rollback()
@@ -265,9 +267,10 @@ Tail:
                     End Try
                 End If
 
-                ' Reached only when the insert or the commit step failed. A commit failure jumps
-                ' past this line.
+                ' Reached only when the insert step failed; a commit failure jumps past this
+                ' line. The response carries the insert's message.
                 Try
+                    Response.SetError(ErrorCode.NO_DATABASE_CONNECTION, Response.ErrMsg)
                     newTrans.Rollback()
                 Catch ex As Exception
                     AppLogger.LogMsg(LogLevel.Error, "Rollback Transaction Error ({0})", ex.Message)

@@ -96,9 +96,10 @@ Partial Public Class RenroVoCoreService
                         _RetVal.ClearError()
                         GoTo EndSub
                     Catch ex As Exception
-                        ' If Commit throws, a rollback is attempted; a failed rollback is only
-                        ' logged.
+                        ' If Commit throws, the response reports it and a rollback is attempted;
+                        ' a failed rollback is only logged.
                         LogMsg(LogLevel.Error, "Source: interinternalTblStationDepartmentBundles_Update - Problem Commiting on tblStationDepartmentBundles table Insert Command: {0}", ex.Message)
+                        _RetVal.SetError(ErrorCode.GeneralDatabaseError, ex.Message)
                         Try
                             ' Rollback
                             _Success = False
@@ -213,6 +214,7 @@ EndSub:
                         GoTo EndSub
                     Catch ex As Exception
                         LogMsg(LogLevel.Error, "Source: interinternalTblStationDepartmentBundles_Update - Problem Commiting on tblStationDepartmentBundles table Insert Command: {0}", ex.Message)
+                        _RetVal.SetError(ErrorCode.GeneralDatabaseError, ex.Message)
                         Try
                             ' Rollback
                             _Success = False

@@ -53,7 +53,8 @@ Namespace RenroVo.Mivivio.Core
                             tagRead.EPCData = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("EPCData"), "", True)
                             ' A NULL SerializedTID reads as "-", not an empty string.
                             tagRead.SerializedTID = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("SerializedTID"), "-", True)
-                            tagRead.Portal = CInt(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("Portal"), "", True))
+                            ' A NULL or non-numeric portal name reads as portal 0.
+                            tagRead.Portal = CInt(Val(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("Portal"), "", True)))
                             tagRead.StationName = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("LocationName"), "", True)
 
                             ' A NULL Antenna or ErrorCode reads as -1, which sets it apart from
@@ -63,7 +64,7 @@ Namespace RenroVo.Mivivio.Core
                             tagRead.SetObsType(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("ObservationType"), "", True))
                             tagRead.ErrorCode = RenleTro.Data.SqlConnectionManager.GetIntegerValue(rdr("ErrorCode"), -1)
                             tagRead.Code1 = RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("Code1"), "", True)
-                            tagRead.PalletId = CULng(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("PalletID"), "-", True))
+                            tagRead.PalletId = CULng(RenleTro.Data.SqlConnectionManager.GetStringValue(rdr("PalletID"), "0", True))
 
                             rTagList.Add(tagRead)
                             ' r only shows that at least one row was read. An empty station and a
@@ -150,7 +151,6 @@ Namespace RenroVo.Mivivio.Core
                 rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ObsTime", rObs.ObservationTime, False))
                 rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@EPCData", rObs.EPCData, 37, False))
                 rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SerializedTID", rObs.SerializedTID, 50, True))
-                rfidConn.CommandText = "bt.InsertObservation"
                 rfidConn.CommandType = CommandType.StoredProcedure
 
                 Dim nReturnCode As Integer = 0
@@ -247,6 +247,7 @@ Namespace RenroVo.Mivivio.Core
 
             Catch ex As Exception
                 ' The log label is "DA.GetTagObservations_Paged", not this method's name.
+                rErrorMessageIfAny = ex.Message
                 AppLogger.LogMsg(LogLevel.Warning, "DA.GetTagObservations_Paged Error - Data Access Error. Error=@0", ex.Message)
             End Try
 
@@ -304,6 +305,7 @@ Namespace RenroVo.Mivivio.Core
 
             Catch ex As Exception
                 ' The log label is "DA.GetTagObservationsForOneTag_Paged", not this method's name.
+                rErrorMessageIfAny = ex.Message
                 AppLogger.LogMsg(LogLevel.Warning, "DA.GetTagObservationsForOneTag_Paged Error - Data Access Error. Error=@0", ex.Message)
             End Try
 

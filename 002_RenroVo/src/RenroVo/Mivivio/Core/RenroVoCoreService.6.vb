@@ -235,8 +235,8 @@ Namespace RenroVo.Mivivio.Core
                 AppLogger.LogMsg(LogLevel.DEBUG, "MarkLinkRecordAsRead, LinkId: {0}", strLinkID)
 
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@epc_data", strEpc, 37, False))
-                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@zserialized_tid", strLinkID, 50, False))
-                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@zdbupdtime", DateAndTime.Now, False))
+                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@linkid", strLinkID, 50, False))
+                cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@last_read_time", DateAndTime.Now, False))
 
                 cmd.CommandText = "INSERT INTO tblreadlinkrecords " +
                         " (epc_data, linkid, last_read_time) " +
@@ -315,11 +315,6 @@ Namespace RenroVo.Mivivio.Core
                 ' Unlike InsertObservation, zdbupdtime here carries the observation time rather
                 ' than the current time.
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@zdbupdtime", obs.ObservationTime, False))
-
-                cmd.CommandText = "INSERT INTO tblobservationrecords " +
-                        "(midprocid, obs, status, epc_data, zserialized_tid, zdbupdtime, pallet_epc) " +
-                        "VALUES " +
-                        "(@midprocid, @obs, @status, @epc_data, @zserialized_tid, @zdbupdtime, @pallet_epc) "
 
                 Dim nRowsAffected As Integer = 0
                 ' Left open on return, as in InsertObservation; the caller closes it.
@@ -401,7 +396,7 @@ Namespace RenroVo.Mivivio.Core
             Try
                 ' Clears parameters left on the shared command by an earlier call.
                 cmd.Parameters.Clear()
-                cmd.CommandText = "DELETE FROM tblreadlinkrecords WHERE key=@key"
+                cmd.CommandText = "DELETE FROM tblreadlinkrecords WHERE [key]=@key"
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@key", nKey))
                 Dim nRows As Integer = 0
                 If cmd.Connection.State <> Data.ConnectionState.Open Then

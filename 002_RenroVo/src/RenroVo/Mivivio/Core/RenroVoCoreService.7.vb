@@ -93,6 +93,7 @@ Partial Public Class RenroVoCoreService
 			End Using
 		Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Error, "GetBundlesByPhone caught unexpected exception {0}", ex.Message)
+			msg = ex.Message
 		End Try
 	End Function
 
@@ -126,6 +127,7 @@ Partial Public Class RenroVoCoreService
 			End Using
 		Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Error, "GetBundles caught unexpected exception {0}", ex.Message)
+			msg = ex.Message
 		End Try
 	End Function
 
@@ -159,6 +161,7 @@ Partial Public Class RenroVoCoreService
 			End Using
 		Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Error, "GetBundles caught unexpected exception {0}", ex.Message)
+			msg = ex.Message
 		End Try
 	End Function
 
@@ -198,6 +201,7 @@ Partial Public Class RenroVoCoreService
 			End Using
 		Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Error, "GetBundles caught unexpected exception {0}", ex.Message)
+			msg = ex.Message
 		End Try
 	End Function
 
@@ -210,7 +214,8 @@ Partial Public Class RenroVoCoreService
 
 			' The caller's command is reused, so its earlier parameters are cleared first.
 			cmd.Parameters.Clear()
-			cmd.CommandText = "SELECT OBSERVATIONID FROM OBSERVATIONS WHERE RFID_EPC = @RFID_EPC"
+			cmd.CommandText = "INSERT INTO OBSERVATIONS (FILTER, COMPANY_PREFIX, ITEM_REFERENCE, SERIAL_NUMBER, PLANT, LINE, YEAR, DOY, REFERENCE_NUMBER, OBSERVATIONTIME, TYPE, STATUS, RFID_EPC, RFID_TID, APPLICATIONTIME) " +
+			  "VALUES (@Filter, @Company_Prefix, @Item_Reference, @Serial_Number, @Plant, @Line, @Year, @Doy, @Reference_Number, @ObservationTime, @Type, @Status, @rfid_epc, @rfid_tid, @ApplicationTime)"
 
 			Dim Rows As Integer
 			' A tag that fails to decode is logged and does not abort the insert. The dependent
@@ -258,7 +263,8 @@ Partial Public Class RenroVoCoreService
 			' ObservationTime.
 			cmd.Parameters.Add(AsSqlParameter("@ApplicationTime", Now, False))
 
-			cmd.CommandText = "SELECT OBSERVATIONID FROM OBSERVATIONS WHERE RFID_EPC = @RFID_EPC"
+			cmd.CommandText = "INSERT INTO OBSERVATIONS (FILTER, COMPANY_PREFIX, ITEM_REFERENCE, SERIAL_NUMBER, PLANT, LINE, YEAR, DOY, REFERENCE_NUMBER, OBSERVATIONTIME, TYPE, STATUS, RFID_EPC, RFID_TID, APPLICATIONTIME) " +
+			  "VALUES (@Filter, @Company_Prefix, @Item_Reference, @Serial_Number, @Plant, @Line, @Year, @Doy, @Reference_Number, @ObservationTime, @Type, @Status, @rfid_epc, @rfid_tid, @ApplicationTime)"
 			Rows = 0
 			If cmd.Connection.State <> ConnectionState.Open Then cmd.Connection.Open()
 			Rows = cmd.ExecuteNonQuery
@@ -276,14 +282,14 @@ Partial Public Class RenroVoCoreService
 		End Try
 	End Function
 
-	Private Shared Function TryInsertRawObservation(cmd As SqlClient.SqlCommand, ByVal obs As Observation, ByVal msg As String) As Boolean
+	Private Shared Function TryInsertRawObservation(cmd As SqlClient.SqlCommand, ByVal obs As Observation, ByRef msg As String) As Boolean
 		TryInsertRawObservation = False
 
 		Try
 			AppLogger.LogMsg(LogLevel.Debug, "Adding top observation")
 
 			cmd.Parameters.Clear()
-			cmd.CommandText = "SELECT OBSERVATIONID FROM OBSERVATIONS WHERE RFID_EPC = @RFID_EPC"
+			cmd.CommandText = "INSERT INTO OBSERVATIONS (RFID_EPC, TYPE, STATUS, APPLICATIONTIME) VALUES (@rfid_epc, @Type, @Status, @ApplicationTime)"
 
 			Dim SGTIN As SGTIN96 = Nothing
 			Dim Decoded As Tag96SGTIN = Nothing
@@ -301,7 +307,7 @@ Partial Public Class RenroVoCoreService
 			cmd.Parameters.Add(AsSqlParameter("@Status", obs.Status, 50, True))
 			cmd.Parameters.Add(AsSqlParameter("@ApplicationTime", Now, False))
 
-			cmd.CommandText = "SELECT OBSERVATIONID FROM OBSERVATIONS WHERE RFID_EPC = @RFID_EPC"
+			cmd.CommandText = "INSERT INTO OBSERVATIONS (RFID_EPC, TYPE, STATUS, APPLICATIONTIME) VALUES (@rfid_epc, @Type, @Status, @ApplicationTime)"
 			Rows = 0
 			If cmd.Connection.State <> ConnectionState.Open Then cmd.Connection.Open()
 			Rows = cmd.ExecuteNonQuery

@@ -57,9 +57,9 @@ Namespace RenroVo.Mivivio.Core
                 ' whatever the caller passed in.
                 errormessage = e.Message
             End Try
-            Dim res As Boolean = True
-            ' Id is written only for a positive id. After an exception, an empty result or a NULL
-            ' id, the caller's Id stays as it was.
+            Dim res As Boolean = newid > 0
+            ' Id is written only for a positive id, and only then is the result True. After an
+            ' exception, an empty result or a NULL id, the caller's Id stays as it was.
             If newid > 0 Then
                 Id = newid
             End If

@@ -173,9 +173,7 @@ Partial Public Class RenroVoCoreService
                         ' Columns are read by name, so p_GetProduct must return every name used
                         ' below. A missing column throws, and the load then fails.
                         CurrentProduct.RecordId = GetIntegerValue(eRdr("RecordID"), 0)
-                        ' The value is read as a Long and then narrowed. A prefix above
-                        ' 2,147,483,647 makes CType throw, and that fails the whole load.
-                        CurrentProduct.CompanyPrefix = CType(GetLongValue(eRdr("CompanyPrefix"), 0), Integer)
+                        CurrentProduct.CompanyPrefix = GetLongValue(eRdr("CompanyPrefix"), 0)
                         CurrentProduct.GTIN = GetLongValue(eRdr("GTIN"), 0)
                         CurrentProduct.GTIN12 = GetLongValue(eRdr("GTIN12"), 0)
                         CurrentProduct.GTIN13 = GetLongValue(eRdr("GTIN13"), 0)
@@ -235,6 +233,8 @@ Partial Public Class RenroVoCoreService
 
         Catch ex As Exception
             ' A failure returns False. Products may still hold the rows read before the error.
+            bResult = False
+            sErrorDetails = ex.Message
             AppLogger.LogMsg(LogLevel.Error, "Products Get Failed : {0}", ex.Message)
         End Try
 

@@ -79,12 +79,13 @@ Partial Public Class RenroVoCoreService
                         If successful Then
                             'successful, commit the transaction
                             Try
-                                ' If Commit throws, a rollback is attempted. Both failures are
-                                ' only logged and never rethrown to the caller.
+                                ' If Commit throws, the response reports it and a rollback is
+                                ' attempted. Neither failure is rethrown to the caller.
                                 dbtrans.Commit()
                                 ret.ClearError()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, CoreConstants.GlxTrk.Db.UnableToCommitTrans, ex.Message)
+                                ret.SetError(ErrorCode.InternalError, ex.Message)
                                 Try
                                     successful = False
                                     dbtrans.Rollback()
@@ -95,10 +96,10 @@ Partial Public Class RenroVoCoreService
                         Else
                             'unsuccessful, rollback the transaction
                             Try
-                                ' A rollback failure is logged and swallowed; after a rollback the response
-                                ' reports the insert step's message.
-                                dbtrans.Rollback()
+                                ' A rollback failure is logged and swallowed; the response reports
+                                ' the insert step's message either way.
                                 ret.SetError(ErrorCode.InternalError, ret.ErrMsg)
+                                dbtrans.Rollback()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, CoreConstants.GlxTrk.Db.UnableToRollbackTrans, ex.Message)
                             End Try
@@ -190,9 +191,10 @@ Partial Public Class RenroVoCoreService
                                 dbtrans.Commit()
                                 ret.ClearError()
                             Catch ex As Exception
-                                ' A commit failure is handled as in the insert: a rollback is
-                                ' tried and everything is only logged.
+                                ' A commit failure is handled as in the insert: the response
+                                ' reports it and a rollback is tried.
                                 AppLogger.LogMsg(LogLevel.Error, CoreConstants.GlxTrk.Db.UnableToCommitTrans, ex.Message)
+                                ret.SetError(ErrorCode.InternalError, ex.Message)
                                 Try
                                     successful = False
                                     dbtrans.Rollback()
@@ -203,8 +205,8 @@ Partial Public Class RenroVoCoreService
                         Else
                             'unsuccessful, rollback the transaction
                             Try
-                                dbtrans.Rollback()
                                 ret.SetError(ErrorCode.InternalError, ret.ErrMsg)
+                                dbtrans.Rollback()
                             Catch ex As Exception
                                 AppLogger.LogMsg(LogLevel.Error, CoreConstants.GlxTrk.Db.UnableToRollbackTrans, ex.Message)
                             End Try

@@ -16,7 +16,7 @@ Namespace RenleTro.RenroVo.Mivivio.Core
     <DataMember(IsRequired:=True, Order:=0)> _
     Public RecordId As Integer
     <DataMember(IsRequired:=True, Order:=1)> _
-    Public CompanyPrefix As Integer
+    Public CompanyPrefix As Long
     <DataMember(IsRequired:=True, Order:=2)> _
     Public GTIN As Long
     <DataMember(IsRequired:=True, Order:=3)> _
@@ -118,9 +118,7 @@ Namespace RenleTro.RenroVo.Mivivio.Core
                    ByVal GTIN13 As Long, _
                    ByVal ProductDescription As String, _
                    ByVal SKU As String)
-      ' CompanyPrefix arrives as Long but is stored as Integer. CInt throws an OverflowException
-      ' above 2,147,483,647 or below -2,147,483,648.
-      Me.CompanyPrefix = CInt(CompanyPrefix)
+      Me.CompanyPrefix = CompanyPrefix
       Me.GTIN = GTIN
       Me.GTIN12 = GTIN12
       Me.GTIN13 = GTIN13
