@@ -76,7 +76,7 @@ Public Class DataOperationTests
         Assert.False(Station.LogObservation(Token, Read(Tag6)).IsError)
         Assert.Equal(1, Count("SELECT COUNT(*) FROM Observation WHERE EPCData = @p0 AND LocationName = @p1", Tag6, Name))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM Pallet WHERE RFIDTID = @p0", Tag6))
-        Assert.True(Count("SELECT COUNT(*) FROM OBSERVATIONS WHERE RFID_EPC = @p0 AND STATUS = 'Seen'", Tag6) > 0)
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM OBSERVATIONS WHERE RFID_EPC = @p0 AND STATUS = 'Seen'", Tag6))
     End Sub
 
     <Fact>
