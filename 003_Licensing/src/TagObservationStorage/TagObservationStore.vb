@@ -140,7 +140,7 @@ Namespace TagObservationStorage
 
         Public Sub OpenStore()
             If Not m_clsDatabase.DatabaseFileExists(m_strDBPath) Then
-                m_clsDatabase.CreateDatabase2(m_strDBPath, m_strConnectionString)
+                m_clsDatabase.CreateDatabase(m_strDBPath, m_strConnectionString)
                 Call WriteVersion(LATEST_VERSION)
             End If
 
@@ -171,8 +171,8 @@ Namespace TagObservationStorage
 
         Private Sub CheckVersion()
             If File.Exists(m_strVersionFilename) Then
-                Using _xmlReader As New StreamReader(m_strVersionFilename)
-                    _xmlReader.ReadLine()
+                Using reader As New StreamReader(m_strVersionFilename)
+                    reader.ReadLine()
                 End Using
             End If
             Return
@@ -199,17 +199,16 @@ Namespace TagObservationStorage
         End Sub
 
         Public Sub AddPalletBundles(observation As Pallet_Bundles)
-            Dim paletId As Long
-            Dim fOK As Boolean
+            Dim palletId As Long
             ' The pallet row must be inserted first. Its RecordId identity is then read back by
             ' EPC and stamped as PalletId on each bundle before the bundle is inserted.
             SyncLock m_QueueLock
                 If m_clsDatabase.InsertPallet(observation.ThePallet) Then
-                    fOK = m_clsDatabase.TryGetPalletId(observation.ThePallet.RFIDEPC, paletId)
+                    Call m_clsDatabase.TryGetPalletId(observation.ThePallet.RFIDEPC, palletId)
                     AppLogger.LogMsg(LogLevel.DEBUG, "")
-                    AppLogger.LogMsg(LogLevel.DEBUG, "Inserted pallet observation with Id {0}", paletId.ToString)
+                    AppLogger.LogMsg(LogLevel.DEBUG, "Inserted pallet observation with Id {0}", palletId.ToString)
                     For Each objBundle As Bundle In observation.BundleList
-                        objBundle.PalletId = paletId
+                        objBundle.PalletId = palletId
                         Call m_clsDatabase.InsertBundle(objBundle)
                     Next
                     ' The pallet count rises, and the ready event is set, only once its bundle rows
@@ -408,30 +407,30 @@ Namespace TagObservationStorage
                 Return fOK
             End Function
 
-            Public Function CreateDatabase2(ByVal strPath As String, ByVal strConnectionString As String) As Boolean
+            Public Function CreateDatabase(ByVal strPath As String, ByVal strConnectionString As String) As Boolean
                 Try
 
                     ' The folder is created before the engine so the .sdf file has somewhere to
                     ' go. strPath must include a folder: for a bare file name GetDirectoryName
                     ' gives an empty string, and CreateDirectory throws on that. The exception is
                     ' caught, and the method returns False.
-                    Dim _local As String = Path.GetDirectoryName(strPath)
-                    If Not Directory.Exists(_local) Then
-                        Directory.CreateDirectory(_local)
+                    Dim folder As String = Path.GetDirectoryName(strPath)
+                    If Not Directory.Exists(folder) Then
+                        Directory.CreateDirectory(folder)
                     End If
 
-                    Using _engine As New SqlServerCe.SqlCeEngine(strConnectionString)
-                        _engine.CreateDatabase()
+                    Using engine As New SqlServerCe.SqlCeEngine(strConnectionString)
+                        engine.CreateDatabase()
                     End Using
 
                     ' Tables are built on a separate connection, which is closed before OpenStore
                     ' opens the store through m_clsDatabase, also when building them fails.
-                    Using _connection As New SqlServerCe.SqlCeConnection(strConnectionString)
-                        _connection.Open()
+                    Using connection As New SqlServerCe.SqlCeConnection(strConnectionString)
+                        connection.Open()
 
-                        CreateAllTables(_connection)
+                        CreateAllTables(connection)
 
-                        _connection.Close()
+                        connection.Close()
                     End Using
 
                     Return True
@@ -447,9 +446,9 @@ Namespace TagObservationStorage
                         ' Each statement has its own Try, so one failing CREATE TABLE does not
                         ' stop the tables after it.
                         Try
-                            Using _Command As SqlServerCe.SqlCeCommand = connection.CreateCommand
-                                _Command.CommandText = strItem
-                                _Command.ExecuteNonQuery()
+                            Using command As SqlServerCe.SqlCeCommand = connection.CreateCommand
+                                command.CommandText = strItem
+                                command.ExecuteNonQuery()
                             End Using
                         Catch ex As Exception
                             AppLogger.LogMsg(LogLevel.ERROR, "", ex)
@@ -732,7 +731,6 @@ Namespace TagObservationStorage
             ' Does not check if reading epc available (Tag TId must be)
             Public Function TryGetPalletId(ByVal strPalletEPC As String, ByRef palletId As ULong) As Boolean
                 Dim blnOK As Boolean = False
-                Dim intId As Integer = -1
                 Dim reader As SqlServerCe.SqlCeDataReader = Nothing
                 Try
                     Dim strSQL As String = String.Format("SELECT RecordId FROM PalletLog WHERE TagEPC = {0}", AsValueString(strPalletEPC, 60, False))
@@ -754,8 +752,6 @@ Namespace TagObservationStorage
                             reader.Close()
                         End Try
                     End If
-
-                    If intId = 0 Then blnOK = False
                 Catch ex As Exception
                     AppLogger.LogMsg(LogLevel.ERROR, "", ex.Message)
                 End Try

@@ -68,7 +68,7 @@ Namespace RenleTro.RenroVo.Mivivio.Core
       Me.Description = Desc
       Me.Status = Status
       ' Local time at creation, not UTC.
-      timestamp = Now
+      TimeStamp = Now
     End Sub
 
   End Class
