@@ -94,7 +94,7 @@ Public Class DBManager
 
     End Function
 
-    Public Shared Function DeleteStation(ByVal LineNumber As String) As Boolean
+    Public Shared Function DeleteStation(ByVal StationName As String) As Boolean
 
         Dim cuic As CoreUIClient = Nothing
         Dim ret As Boolean = False
@@ -102,8 +102,8 @@ Public Class DBManager
         Try
 
             cuic = New CoreUIClient(instanceContext, App.Configuration.CoreEndpointName)
-            ' The station to delete is identified by its LineNumber string.
-            ret = cuic.DeleteStation(LineNumber)
+            ' The station to delete is identified by its name.
+            ret = cuic.DeleteStation(StationName)
 
             cuic.Close()
 

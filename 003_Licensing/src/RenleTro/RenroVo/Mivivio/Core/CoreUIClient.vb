@@ -55,8 +55,8 @@ Public Class CoreUIClient
         MyBase.Channel.Unsubscribe()
     End Sub
 
-    Public Function DeleteStation(ByVal LineNumber As String) As Boolean Implements ICoreUIService.DeleteStation
-        Return MyBase.Channel.DeleteStation(LineNumber)
+    Public Function DeleteStation(ByVal StationName As String) As Boolean Implements ICoreUIService.DeleteStation
+        Return MyBase.Channel.DeleteStation(StationName)
     End Function
 
     Public Function GetAllStations() As System.Collections.Generic.List(Of StationInfo) Implements ICoreUIService.GetAllStations

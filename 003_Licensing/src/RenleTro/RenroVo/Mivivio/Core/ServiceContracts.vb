@@ -154,7 +154,7 @@ Public Interface ICoreUIService
     <OperationContract()>
     Function UpdateStation(ByVal StnMaster As StationMaster) As Boolean
     <OperationContract()>
-    Function DeleteStation(ByVal LineNumber As String) As Boolean
+    Function DeleteStation(ByVal StationName As String) As Boolean
     <OperationContract()>
     Function GetAntennaMasterList(ByVal StationName As String) As List(Of AntennaMaster)
     <OperationContract()>
