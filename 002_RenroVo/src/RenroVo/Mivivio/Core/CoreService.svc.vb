@@ -19,7 +19,7 @@ Partial Public Class RenroVoCoreService
     ''' Looks up pallets by tag for an authorised station. An empty result is reported as
     ''' Internal_NoResults and a failed load as Internal_SP_ResultError.
     ''' </summary>
-    Public Function InternalPallets_GetByByEPC(ByVal AuthToken As String, ByVal EPC As String) As CorePalletResponse
+    Public Function InternalPallets_GetByEPC(ByVal AuthToken As String, ByVal EPC As String) As CorePalletResponse
 
         'this code MUST be entirely transaction safe- the core service may be used in a 'fast lane' process which can be called on from many different threads, on the same piece of hardware
 
@@ -51,7 +51,7 @@ Partial Public Class RenroVoCoreService
                         retval.SetError(MyStation.ErrCode, MyStation.ErrMsg)
                     Else
                         'station is authorised
-                        RaiseEvent ClientTransactionReceived(MyStation, "InternalPallets_GetByByEPC")
+                        RaiseEvent ClientTransactionReceived(MyStation, "InternalPallets_GetByEPC")
 
                         ' A False result means the load itself failed. True with an empty list is
                         ' reported separately as Internal_NoResults, so clients can tell a
@@ -76,7 +76,7 @@ Partial Public Class RenroVoCoreService
         ' Timing covers the whole call, including the connection open and station lookup, and is
         ' logged on every path, including failures.
         lnsw.Stop()
-        AppLogger.LogMsg(LogLevel.Debug, "{0}: InternalPallets_GetByByEPC() execution took {1}ms ", msgMark, lnsw.ElapsedMilliseconds.ToString)
+        AppLogger.LogMsg(LogLevel.Debug, "{0}: InternalPallets_GetByEPC() execution took {1}ms ", msgMark, lnsw.ElapsedMilliseconds.ToString)
 
 
         Return retval

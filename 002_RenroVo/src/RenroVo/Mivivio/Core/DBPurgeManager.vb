@@ -116,7 +116,7 @@ Namespace RenroVo.Mivivio.Core
             End If
         End Sub
 
-        Private Sub PurgeTimer_Elapsed(e As Object, p As ElapsedEventArgs)
+        Private Sub PurgeTimer_Elapsed(sender As Object, e As ElapsedEventArgs)
             ' This runs on a timer thread, so it only signals and the purge itself runs on the
             ' manager thread.
             PurgeSignal.Set()

@@ -29,7 +29,7 @@ Public Class RenroVoCoreUIService
             ' Failed clients are collected here and removed after the loop. Removing them inside
             ' the For Each would change the list while it is being enumerated and throw
             ' InvalidOperationException.
-            Dim _bogeys As New List(Of ICoreUIServiceEvents)
+            Dim failedClients As New List(Of ICoreUIServiceEvents)
 
             ' Callbacks run while this lock is held. A slow client therefore holds up Subscribe,
             ' Unsubscribe and the other notification.
@@ -40,23 +40,23 @@ Public Class RenroVoCoreUIService
                     Catch ex As CommunicationException
                         ' A faulted or closed channel. It is dropped like any other failure and
                         ' only the log level differs.
-                        _bogeys.Add(ClientEvent)
+                        failedClients.Add(ClientEvent)
                         AppLogger.LogMsg(LogLevel.Why, "StationChanged: Unable to post to client" & ex.Message & ex.StackTrace)
                     Catch ex As Exception
-                        _bogeys.Add(ClientEvent)
+                        failedClients.Add(ClientEvent)
                         AppLogger.LogMsg(LogLevel.Oops, "Unable to post {0} to client", ex.ToString)
                     End Try
                 Next
                 'Remove rejects from list
             End SyncLock
             ' Runs after the lock is released. ClientsRemove takes the lock again for each entry.
-            EventClientsClear(_bogeys)
+            EventClientsClear(failedClients)
         End If
     End Sub
 
     Private Shared Sub classEventConnectionStatusChanged(ByVal e As ServiceStatus)
         If True Then
-            Dim _bogeys As New List(Of ICoreUIServiceEvents)
+            Dim failedClients As New List(Of ICoreUIServiceEvents)
 
             SyncLock _clEvents
                 For Each ClientEvent As ICoreUIServiceEvents In _clEvents
@@ -66,16 +66,16 @@ Public Class RenroVoCoreUIService
                     Try
                         ClientEvent.ServiceStateChanged(e)
                     Catch ex As CommunicationException
-                        _bogeys.Add(ClientEvent)
+                        failedClients.Add(ClientEvent)
                         AppLogger.LogMsg(LogLevel.Why, "classEventConnectionStatusChanged: Unable to post to client {0} {1}", ex.Message, ex.StackTrace)
                     Catch ex As Exception
-                        _bogeys.Add(ClientEvent)
+                        failedClients.Add(ClientEvent)
                         AppLogger.LogMsg(LogLevel.Oops, "Unable to post {0} to client", ex.ToString)
                     End Try
                 Next
             End SyncLock
 
-            EventClientsClear(_bogeys)
+            EventClientsClear(failedClients)
         End If
     End Sub
 
@@ -156,8 +156,8 @@ Public Class RenroVoCoreUIService
     '''<summary>
     '''Delete an existing station from the StationMaster database
     '''</summary>
-    Public Function DeleteStation(ByVal LineNumber As String) As Boolean Implements ICoreUIService.DeleteStation
-        Return RenroVoCoreService.DeleteStation(LineNumber)
+    Public Function DeleteStation(ByVal StationName As String) As Boolean Implements ICoreUIService.DeleteStation
+        Return RenroVoCoreService.DeleteStation(StationName)
     End Function
 
     '''<summary>
@@ -190,7 +190,7 @@ Public Class RenroVoCoreUIService
     '''Remove an existing antenna from the AntennaMaster table
     '''</summary>
     Public Function DeleteAntennaMaster(ByVal StnName As String, ByVal AntId As Integer) As Boolean Implements ICoreUIService.DeleteAntennaMaster
-        Return RenroVoCoreService.UpdateStationAntenna(StnName, AntId)
+        Return RenroVoCoreService.DeleteAntenna(StnName, AntId)
     End Function
 
 #End Region

@@ -29,7 +29,7 @@ Namespace RenroVo.Mivivio.Core
         ''' record id back in Id. The caller owns cmd and its connection, which is opened here if
         ''' needed but never closed.
         ''' </summary>
-        Private Shared Function TryQueryLongValue(cmd As SqlCommand, p As String, ByRef errormessage As String, ByRef Id As Long) As Boolean
+        Private Shared Function TryAddNewPallet(cmd As SqlCommand, RfidTid As String, ByRef errormessage As String, ByRef Id As Long) As Boolean
             Dim newid As Long = -1
             Try
                 ' The command may be reused, so earlier parameters must go before @RFIDTID is
@@ -37,11 +37,11 @@ Namespace RenroVo.Mivivio.Core
                 cmd.Parameters.Clear()
                 cmd.CommandText = "AddNewPallet"
                 cmd.CommandType = CommandType.StoredProcedure
-                cmd.Parameters.AddWithValue("@RFIDTID", p)
+                cmd.Parameters.AddWithValue("@RFIDTID", RfidTid)
                 If cmd.Connection.State <> ConnectionState.Open Then
                     cmd.Connection.Open()
                 End If
-                AppLogger.LogMsg(LogLevel.Verbose, "AddNewPallet called to insert new Pallet {0} ", p)
+                AppLogger.LogMsg(LogLevel.Verbose, "AddNewPallet called to insert new Pallet {0} ", RfidTid)
                 Using rdr = cmd.ExecuteReader
                     ' Each row overwrites newid, so if the procedure returns several rows the last
                     ' RecordSurrogateID wins. A NULL id reads as 0.
@@ -74,20 +74,20 @@ Namespace RenroVo.Mivivio.Core
         ''' so it must already be open; otherwise ExecuteReader throws, the error is logged, and the
         ''' result is False with an empty list.
         ''' </summary>
-        Private Shared Function TryLoadPallets(conn As SqlConnection, i As Integer, ByRef m As String, ByRef ary As System.Collections.Generic.List(Of Pallet)) As Boolean
+        Private Shared Function TryLoadPallets(conn As SqlConnection, BoxId As Integer, ByRef msg As String, ByRef pallets As System.Collections.Generic.List(Of Pallet)) As Boolean
             Dim res As Boolean = False
-            ' ary is always replaced with a new list, even when the query fails, so callers never
+            ' pallets is always replaced with a new list, even when the query fails, so callers never
             ' see stale entries.
-            ary = New System.Collections.Generic.List(Of Pallet)
+            pallets = New System.Collections.Generic.List(Of Pallet)
             Try
                 Using cmd As SqlCommand = conn.CreateCommand
                     cmd.CommandText = "GetPalletsBySGTIN"
                     cmd.CommandType = CommandType.StoredProcedure
-                    cmd.Parameters.AddWithValue("@BoxId", i)
+                    cmd.Parameters.AddWithValue("@BoxId", BoxId)
                     Using rdr = cmd.ExecuteReader
                         While rdr.Read()
-                            Dim p As New Pallet
-                            With p
+                            Dim pallet As New Pallet
+                            With pallet
                                 .RecordId = SqlConnectionManager.GetIntegerValue(rdr("RecordSurrogateID"), 0)
                                 ' A NULL ObservationTime becomes 1/1/1900 and a NULL RFIDTID
                                 ' becomes "None". Callers must treat these values as "not
@@ -98,7 +98,7 @@ Namespace RenroVo.Mivivio.Core
                                 .RFIDEPC = SqlConnectionManager.GetStringValue(rdr("RFIDEPC"), "", True)
                                 .RFIDTID = SqlConnectionManager.GetStringValue(rdr("RFIDTID"), "None", True)
                             End With
-                            ary.Add(p)
+                            pallets.Add(pallet)
                             ' Returns True only when at least one row was read, so False covers
                             ' both "no match" and "query failed".
                             res = True
@@ -117,22 +117,22 @@ Namespace RenroVo.Mivivio.Core
         ''' its own connection built from the configured connection string, and that connection is
         ''' opened and closed here.
         ''' </summary>
-        Private Shared Function TryLoadPalletsByKey(conn As SqlConnection, ByVal p As String, ByRef m As String, ByRef ary As System.Collections.Generic.List(Of Pallet)) As Boolean
+        Private Shared Function TryLoadPalletsByKey(conn As SqlConnection, ByVal PalletStatus As String, ByRef msg As String, ByRef pallets As System.Collections.Generic.List(Of Pallet)) As Boolean
             Dim res As Boolean = False
-            ary = New System.Collections.Generic.List(Of Pallet)
+            pallets = New System.Collections.Generic.List(Of Pallet)
             Try
 
-                Using cmdSci As New SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())
-                    Using cmd As SqlCommand = cmdSci.CreateCommand
+                Using statusConn As New SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())
+                    Using cmd As SqlCommand = statusConn.CreateCommand
                         cmd.CommandText = "GetPalletsByStatus"
                         cmd.CommandType = CommandType.StoredProcedure
-                        cmd.Parameters.AddWithValue("@Status", p)
-                        If cmdSci.State <> ConnectionState.Open Then cmdSci.Open()
+                        cmd.Parameters.AddWithValue("@Status", PalletStatus)
+                        If statusConn.State <> ConnectionState.Open Then statusConn.Open()
 
                         Using rdr = cmd.ExecuteReader
                             While rdr.Read()
-                                Dim pall As New Pallet
-                                With pall
+                                Dim pallet As New Pallet
+                                With pallet
                                     .RecordId = SqlConnectionManager.GetIntegerValue(rdr("RecordSurrogateID"), 0)
                                     .ObservationTime = SqlConnectionManager.GetDateValue(rdr("ObservationTime"), #1/1/1900#)
                                     .Type = SqlConnectionManager.GetStringValue(rdr("Type"), "", True)
@@ -140,14 +140,14 @@ Namespace RenroVo.Mivivio.Core
                                     .RFIDEPC = SqlConnectionManager.GetStringValue(rdr("RFIDEPC"), "", True)
                                     .RFIDTID = SqlConnectionManager.GetStringValue(rdr("RFIDTID"), "None", True)
                                 End With
-                                ary.Add(pall)
+                                pallets.Add(pallet)
                                 res = True
                             End While
                         End Using
                         ' The Using block would also dispose the connection. The explicit close
                         ' only matters on the normal path, because an exception skips it and
                         ' leaves the Using to clean up.
-                        If cmdSci.State = ConnectionState.Open Then cmdSci.Close()
+                        If statusConn.State = ConnectionState.Open Then statusConn.Close()
                     End Using
                 End Using
 
@@ -231,18 +231,18 @@ Namespace RenroVo.Mivivio.Core
                 cmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ProductFamily", p.ProductFamily, 20, False))
 
 
-                Dim nrr As Integer = 0
+                Dim rowsAffected As Integer = 0
                 If cmd.Connection.State <> ConnectionState.Open Then
                     cmd.Connection.Open()
                 End If
                 ' ExecuteNonQuery returns -1 when the procedure suppresses row counts, and that
                 ' reads as failure below.
-                nrr = cmd.ExecuteNonQuery
+                rowsAffected = cmd.ExecuteNonQuery
                 AppLogger.LogMsgUncond(LogLevel.Verbose, "AddProduct completed: {0}" & vbCrLf, cmd.CommandText)
-                AppLogger.LogMsgUncond(LogLevel.Verbose, "AddProduct reported {0} results affected", nrr.ToString)
+                AppLogger.LogMsgUncond(LogLevel.Verbose, "AddProduct reported {0} results affected", rowsAffected.ToString)
                 ' Success means at least one row was reported as affected. Zero affected rows
                 ' returns False without raising an error.
-                If nrr > 0 Then res = True
+                If rowsAffected > 0 Then res = True
                 AppLogger.LogMsgUncond(LogLevel.Verbose, "Result of AddProduct is {0}", res.ToString)
             Catch err As Exception
                 res = False

@@ -19,7 +19,7 @@ Namespace RenroVo.Mivivio.Core
 
             ' Resolved before the connection opens, so a database failure can still be logged with
             ' the caller.
-            Dim Me_ As String = GetClientAddress()
+            Dim CallerAddress As String = GetClientAddress()
 
             ' Every path that never calls ClearError or SetError returns this default. That
             ' includes a token with no station, and a tag that fails to parse.
@@ -78,8 +78,8 @@ Namespace RenroVo.Mivivio.Core
                                     Response.SetError(ErrorCode.NO_DATABASE_CONNECTION, sErrMsg)
                                 End If
 
-                                ' Filter value 1 looks the tag up with TryGetPalletIdByCode, and
-                                ' filter value 6 with TryQueryLongValue. An id above zero means
+                                ' Filter value 1 looks the tag up with TryGetBundleIdByEpc, and
+                                ' filter value 6 with TryAddNewPallet. An id above zero means
                                 ' the tag is already stored, so only a record is added; otherwise
                                 ' a full insert runs. For 1 and 6 these steps run only after a
                                 ' successful SaveObservation, and their result then replaces it in
@@ -89,7 +89,7 @@ Namespace RenroVo.Mivivio.Core
                                         Dim SGTIN96TagId As Long = 0
                                         ' The hex string of the parsed tag is the lookup key. The
                                         ' id stays 0 when the lookup finds nothing.
-                                        TryGetPalletIdByCode(com, ObsSGTIN96.GetHexString(), sErrMsg, SGTIN96TagId)
+                                        TryGetBundleIdByEpc(com, ObsSGTIN96.GetHexString(), sErrMsg, SGTIN96TagId)
                                         If SGTIN96TagId > 0 Then
                                             goodToGo = SaveObservationRecord(com, Obs, sErrMsg)
                                         Else
@@ -97,7 +97,7 @@ Namespace RenroVo.Mivivio.Core
                                         End If
                                     ElseIf ObsSGTIN96.FilterValue = 6 Then
                                         Dim PalletTagId As Long = 0
-                                        TryQueryLongValue(com, ObsSGTIN96.GetHexString(), sErrMsg, PalletTagId)
+                                        TryAddNewPallet(com, ObsSGTIN96.GetHexString(), sErrMsg, PalletTagId)
                                         If PalletTagId > 0 Then
                                             goodToGo = TryInsertRawObservation(com, Obs, sErrMsg)
                                         Else
@@ -165,7 +165,7 @@ Tail:
 
             ' Logged on every path, including failures. The time covers opening the connection
             ' through to closing it.
-            AppLogger.LogMsg(LogLevel.Debug, "[{0}] Log Pallet_Bundles, AuthToken: {1}, Method: {2}, Execution time: ({3} msec)", DateTime.Now.ToString(), AuthToken, Me_, sw.ElapsedMilliseconds.ToString())
+            AppLogger.LogMsg(LogLevel.Debug, "[{0}] Log Pallet_Bundles, AuthToken: {1}, Method: {2}, Execution time: ({3} msec)", DateTime.Now.ToString(), AuthToken, CallerAddress, sw.ElapsedMilliseconds.ToString())
 
             ' Stamped on every response, whether it succeeded or failed.
             Response.CurrentTime = DateTime.Now
@@ -191,7 +191,7 @@ Tail:
             Dim sw As Stopwatch = Stopwatch.StartNew()
 
             ' Captured up front so that the closing log line can name the caller on every path.
-            Dim Me_ As String = GetClientAddress()
+            Dim CallerAddress As String = GetClientAddress()
 
             Dim Response As CoreResponse = New CoreResponse(ErrorCode.UNEXPECTED, "Unknown Error.")
 
@@ -281,7 +281,7 @@ Tail:
 
             sw.Stop()
 
-            AppLogger.LogMsg(LogLevel.Debug, "[{0}] Log Initialization, AuthToken: {1}, Method: {2}, Execution time: ({3} msec)", DateTime.Now.ToString(), AuthToken, Me_, sw.ElapsedMilliseconds.ToString())
+            AppLogger.LogMsg(LogLevel.Debug, "[{0}] Log Initialization, AuthToken: {1}, Method: {2}, Execution time: ({3} msec)", DateTime.Now.ToString(), AuthToken, CallerAddress, sw.ElapsedMilliseconds.ToString())
 
             Response.CurrentTime = DateTime.Now
 
@@ -302,7 +302,7 @@ Tail:
         Public Function InternalPalletBundleAssocInsert(AuthToken As String, PalletBndls As Pallet_Bundles) As CoreResponse
             Dim sw As Stopwatch = Stopwatch.StartNew()
 
-            Dim Me_ As String = GetClientAddress()
+            Dim CallerAddress As String = GetClientAddress()
 
             Dim Response As CoreResponse = New CoreResponse(ErrorCode.UNEXPECTED, "Unknown Error.")
 
@@ -394,7 +394,7 @@ Tail:
                         ' observation is inserted.
                         If Not PalletSGTIN96 Is Nothing Then
                             Dim SGTIN96TagId As Long = 0
-                            TryQueryLongValue(com, PalletSGTIN96.GetHexString(), sErrMsg, SGTIN96TagId)
+                            TryAddNewPallet(com, PalletSGTIN96.GetHexString(), sErrMsg, SGTIN96TagId)
                             AppLogger.LogMsg(LogLevel.Debug, "The tagid: {0}", SGTIN96TagId.ToString())
 
                             If SGTIN96TagId > 0 Then
@@ -447,7 +447,7 @@ Tail:
                             ' Log the Bundle Observation
                             If goodToGo Then
                                 ' Get the TagId for this SGTIN96 tag (it may be the 1st time we've seen it)
-                                TryGetPalletIdByCode(com, BundleSGTIN96.GetHexString(), sErrMsg, SGTIN96TagId)
+                                TryGetBundleIdByEpc(com, BundleSGTIN96.GetHexString(), sErrMsg, SGTIN96TagId)
                                 AppLogger.LogMsg(LogLevel.Debug, "The SGTIN96 TagId: {0}", SGTIN96TagId.ToString())
 
                                 ' Known tag: only the observation record is added. Unknown tag:
@@ -499,7 +499,7 @@ Tail:
 
             ' The execution time measured here includes every bundle, so it grows with the size of
             ' BundleList.
-            AppLogger.LogMsg(LogLevel.Debug, "[{0}] Log Pallet_Bundles, AuthToken: {1}, Method: {2}, Execution time: ({3} msec)", DateTime.Now.ToString(), AuthToken, Me_, sw.ElapsedMilliseconds.ToString())
+            AppLogger.LogMsg(LogLevel.Debug, "[{0}] Log Pallet_Bundles, AuthToken: {1}, Method: {2}, Execution time: ({3} msec)", DateTime.Now.ToString(), AuthToken, CallerAddress, sw.ElapsedMilliseconds.ToString())
 
             Response.CurrentTime = DateTime.Now
 

@@ -33,20 +33,20 @@ Namespace RenroVo.Mivivio.Core
         ''' affected. Any other count, an open failure or an exception returns False, and exceptions
         ''' are logged rather than thrown.
         ''' </summary>
-        Friend Shared Function InsertStation(StationType As StationMaster) As Boolean
+        Friend Shared Function InsertStation(Station As StationMaster) As Boolean
             Using OneConnection As New SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())
                 If OpenConnection(OneConnection) = True Then
                     Try
                         Using OneCommand As New SqlCommand(mySQLCmds.AddModifyStation, OneConnection)
-                            OneCommand.Parameters.AddWithValue("@stationName", StationType.Name)
-                            OneCommand.Parameters.AddWithValue("@stationtyp", StationType.StationType)
-                            OneCommand.Parameters.AddWithValue("@description", StationType.Description)
+                            OneCommand.Parameters.AddWithValue("@stationName", Station.Name)
+                            OneCommand.Parameters.AddWithValue("@stationtyp", Station.StationType)
+                            OneCommand.Parameters.AddWithValue("@description", Station.Description)
                             OneCommand.Parameters.AddWithValue("@createdate", Date.Now)
-                            OneCommand.Parameters.AddWithValue("@activationkey", StationType.ActivationKey)
-                            OneCommand.Parameters.AddWithValue("@licensekey", StationType.LicenseKey)
-                            OneCommand.Parameters.AddWithValue("@TampDelay", StationType.TampDelay)
-                            OneCommand.Parameters.AddWithValue("@TagMgrTimeOut", StationType.TagMgrTimeOut)
-                            OneCommand.Parameters.AddWithValue("@TagMgrDupTime", StationType.TagMgrDupTime)
+                            OneCommand.Parameters.AddWithValue("@activationkey", Station.ActivationKey)
+                            OneCommand.Parameters.AddWithValue("@licensekey", Station.LicenseKey)
+                            OneCommand.Parameters.AddWithValue("@TampDelay", Station.TampDelay)
+                            OneCommand.Parameters.AddWithValue("@TagMgrTimeOut", Station.TagMgrTimeOut)
+                            OneCommand.Parameters.AddWithValue("@TagMgrDupTime", Station.TagMgrDupTime)
 
                             ' Returning here leaves through both Using blocks, which dispose the
                             ' command and the connection. The explicit Close below is reached only
@@ -264,7 +264,7 @@ Namespace RenroVo.Mivivio.Core
         ''' The row is identified by station name and antenna ID. The other fields are written as
         ''' new values. Returns True only when exactly one row changed.
         ''' </summary>
-        Friend Shared Function UpdateAntenna(applicationState As AntennaMaster) As Boolean
+        Friend Shared Function UpdateAntenna(antenna As AntennaMaster) As Boolean
             Dim RetVal As Boolean = False
 
             Dim bEnabled As Short
@@ -274,13 +274,13 @@ Namespace RenroVo.Mivivio.Core
                         Using OneCommand As SqlCommand = OneConnection.CreateCommand
                             OneCommand.CommandText = mySQLCmds.UpdtOnePortal
 
-                            OneCommand.Parameters.AddWithValue("@rfidAntennaName", applicationState.PortalName)
-                            OneCommand.Parameters.AddWithValue("@rfidAntenna", applicationState.RFIDAntenna)
-                            OneCommand.Parameters.AddWithValue("@txthreshold", applicationState.TxPower)
-                            OneCommand.Parameters.AddWithValue("@rxthreshold", applicationState.RxSensitivity)
+                            OneCommand.Parameters.AddWithValue("@rfidAntennaName", antenna.PortalName)
+                            OneCommand.Parameters.AddWithValue("@rfidAntenna", antenna.RFIDAntenna)
+                            OneCommand.Parameters.AddWithValue("@txthreshold", antenna.TxPower)
+                            OneCommand.Parameters.AddWithValue("@rxthreshold", antenna.RxSensitivity)
                             ' Enabled is sent as a Short, 1 or 0.
                             bEnabled = 1
-                            If (applicationState.Enabled = False) Then
+                            If (antenna.Enabled = False) Then
                                 bEnabled = 0
                             End If
                             OneCommand.Parameters.AddWithValue("@isEnabled", bEnabled)
@@ -288,8 +288,8 @@ Namespace RenroVo.Mivivio.Core
                             ' caller's TimeStamp is not used.
                             OneCommand.Parameters.AddWithValue("@timeStamp", DateAndTime.Now())
 
-                            OneCommand.Parameters.AddWithValue("@stationName", applicationState.StationName)
-                            OneCommand.Parameters.AddWithValue("@rfidAntennaId", applicationState.AntennaID)
+                            OneCommand.Parameters.AddWithValue("@stationName", antenna.StationName)
+                            OneCommand.Parameters.AddWithValue("@rfidAntennaId", antenna.AntennaID)
 
                             ' A row count other than 1, including zero for an unknown station or
                             ' ID, gives False with nothing logged.
@@ -312,7 +312,7 @@ Namespace RenroVo.Mivivio.Core
         End Function
 
 
-        Friend Shared Function UpdateStationAntenna(stationName As String, portalId As Integer) As Boolean
+        Friend Shared Function DeleteAntenna(stationName As String, portalId As Integer) As Boolean
             Using OneConnection As New SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())
                 If OpenConnection(OneConnection) = True Then
                     Try
@@ -345,19 +345,19 @@ Namespace RenroVo.Mivivio.Core
         ''' Runs AddUpdtStationRdrState with the antenna's fields. Returns True only when exactly
         ''' one row was affected. An open failure or an exception returns False after logging.
         ''' </summary>
-        Friend Shared Function InsertAntenna(ByVal applicationState As AntennaMaster) As Boolean
+        Friend Shared Function InsertAntenna(ByVal antenna As AntennaMaster) As Boolean
             Using OneConnection As New SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())
                 If OpenConnection(OneConnection) = True Then
                     Try
                         Using OneCommand As New SqlCommand(mySQLCmds.AddUpdtStationRdrState, OneConnection)
-                            OneCommand.Parameters.AddWithValue("@stationName", applicationState.StationName)
-                            OneCommand.Parameters.AddWithValue("@rfidAntennaName", applicationState.PortalName)
-                            OneCommand.Parameters.AddWithValue("@rfidAntennaId", applicationState.AntennaID)
-                            OneCommand.Parameters.AddWithValue("@rfidAntenna", applicationState.RFIDAntenna)
-                            OneCommand.Parameters.AddWithValue("@txthreshold", applicationState.TxPower)
-                            OneCommand.Parameters.AddWithValue("@rxthreshold", applicationState.RxSensitivity)
+                            OneCommand.Parameters.AddWithValue("@stationName", antenna.StationName)
+                            OneCommand.Parameters.AddWithValue("@rfidAntennaName", antenna.PortalName)
+                            OneCommand.Parameters.AddWithValue("@rfidAntennaId", antenna.AntennaID)
+                            OneCommand.Parameters.AddWithValue("@rfidAntenna", antenna.RFIDAntenna)
+                            OneCommand.Parameters.AddWithValue("@txthreshold", antenna.TxPower)
+                            OneCommand.Parameters.AddWithValue("@rxthreshold", antenna.RxSensitivity)
                             Dim bEnabled As Short = 1
-                            If (applicationState.Enabled = False) Then
+                            If (antenna.Enabled = False) Then
                                 bEnabled = 0
                             End If
                             ' Enabled is sent as 1 or 0, the same as in UpdateAntenna.

@@ -12,8 +12,8 @@ Partial Public Class RenroVoCoreService
     Implements RenleTro.RenroVo.Mivivio.Core.ICoreService
 
 
-	Private Shared Function TryGetPalletIdByCode(cmd As SqlClient.SqlCommand, PalletEPC As String, ByRef msg As String, ByRef BundleId As Long) As Boolean
-		TryGetPalletIdByCode = False
+	Private Shared Function TryGetBundleIdByEpc(cmd As SqlClient.SqlCommand, Epc As String, ByRef msg As String, ByRef BundleId As Long) As Boolean
+		TryGetBundleIdByEpc = False
 		' -1 marks "no row read". A NULL bundleid maps to 0, which still counts as found.
 		Dim bundleIdTmp As Long = -1
 		Try
@@ -22,11 +22,11 @@ Partial Public Class RenroVoCoreService
 			cmd.Parameters.Clear()
 			cmd.CommandText = "SELECT bundleid FROM Bundle WHERE epc = @rfid_epc"
 
-			cmd.Parameters.AddWithValue("@rfid_epc", PalletEPC)
+			cmd.Parameters.AddWithValue("@rfid_epc", Epc)
 			' The connection is opened only if needed and is never closed here; the caller owns
 			' it.
 			If cmd.Connection.State <> ConnectionState.Open Then cmd.Connection.Open()
-			AppLogger.LogMsg(LogLevel.Debug, "Querying bundle for EPC {0}", PalletEPC)
+			AppLogger.LogMsg(LogLevel.Debug, "Querying bundle for EPC {0}", Epc)
 			Using reader As SqlClient.SqlDataReader = cmd.ExecuteReader()
 				' Each row overwrites the previous one, so with duplicate EPCs the last row
 				' returned wins. The query has no ORDER BY, so which row that is isn't fixed.
@@ -42,12 +42,12 @@ Partial Public Class RenroVoCoreService
 		End Try
 		' When nothing is found, the caller's BundleId is left unchanged and the result is False.
 		If bundleIdTmp > -1 Then
-			TryGetPalletIdByCode = True
+			TryGetBundleIdByEpc = True
 			BundleId = bundleIdTmp
 		End If
 	End Function
 
-    Private Shared Function TryLoadBundlesById(ByVal conn As SqlClient.SqlConnection, ByVal PhoneNumberForGateway As Integer, ByRef msg As String, ByRef bundles As List(Of Bundle)) As Boolean
+    Private Shared Function TryLoadBundlesById(ByVal conn As SqlClient.SqlConnection, ByVal FeedId As Integer, ByRef msg As String, ByRef bundles As List(Of Bundle)) As Boolean
 		TryLoadBundlesById = False
 		' Always replaced with a new list, even on failure.
 		bundles = New List(Of Bundle)
@@ -63,8 +63,7 @@ Partial Public Class RenroVoCoreService
 				  "WHERE feedid= @feedid " +
 				  "ORDER BY OBSERVATIONTIME;"
 
-				' The gateway phone number is matched against feedid.
-				cmd.Parameters.AddWithValue("@feedid", PhoneNumberForGateway)
+				cmd.Parameters.AddWithValue("@feedid", FeedId)
 				Using reader As SqlClient.SqlDataReader = cmd.ExecuteReader()
 					Do While reader.Read
 						' Need to create a bundle here

@@ -449,16 +449,16 @@ EndSub:
 #Region "Pallets"
 
     ''' <summary>
-    ''' Service contract entry point; all the work is done in InternalPallets_GetByByRecordId.
+    ''' Service contract entry point; all the work is done in InternalPallets_GetByRecordId.
     ''' </summary>
     Public Function Pallets_GetByRecordId(ByVal AuthToken As String, ByVal PalletKey As Long) As CorePalletResponse Implements ICoreService.Pallets_GetByRecordId
-        Return InternalPallets_GetByByRecordId(AuthToken, PalletKey)
+        Return InternalPallets_GetByRecordId(AuthToken, PalletKey)
     End Function
 
     ''' <summary>
     ''' Looks up pallets by record id. The read runs with no transaction.
     ''' </summary>
-    Public Function InternalPallets_GetByByRecordId(ByVal AuthToken As String, ByVal PalletKey As Long) As CorePalletResponse
+    Public Function InternalPallets_GetByRecordId(ByVal AuthToken As String, ByVal PalletKey As Long) As CorePalletResponse
         Dim _timer As Stopwatch = System.Diagnostics.Stopwatch.StartNew
         Dim _callerName As String = GetClientAddress()
         Dim _RetVal As New CorePalletResponse(ErrorCode.GeneralClientError, cERR_CLIENT_UNKNOWN)
@@ -512,7 +512,7 @@ EndSub:
     End Function
 
     Public Function Pallets_GetByEPC(ByVal AuthToken As String, ByVal EPC As String) As CorePalletResponse Implements ICoreService.Pallets_GetByEPC
-        Return InternalPallets_GetByByEPC(AuthToken, EPC)
+        Return InternalPallets_GetByEPC(AuthToken, EPC)
     End Function
 
 #End Region
