@@ -24,7 +24,6 @@ Friend Module DataPathProvider
     ''' apply to the next string built.
     ''' </summary>
     Friend Function GetRenroVoConnectionString() As String
-        Dim cb As New SqlClient.SqlConnectionStringBuilder
         Return GetSQLConnString(RenroVo.Mivivio.Core.App.Configuration.SQLRenroVoDataSource,
                                 RenroVo.Mivivio.Core.App.Configuration.SQLRenroVoInitialCatalog,
                                  RenroVo.Mivivio.Core.App.Configuration.SQLRenroVoIntegratedSecurity,
@@ -34,7 +33,6 @@ Friend Module DataPathProvider
     End Function
 
     Friend Function GetCustomerConnectionString() As String
-        Dim cb As New SqlClient.SqlConnectionStringBuilder
         Return GetSQLConnString(RenroVo.Mivivio.Core.App.Configuration.SQLCustomerDataSource,
                                 RenroVo.Mivivio.Core.App.Configuration.SQLCustomerInitialCatalog,
                                  RenroVo.Mivivio.Core.App.Configuration.SQLCustomerIntegratedSecurity,

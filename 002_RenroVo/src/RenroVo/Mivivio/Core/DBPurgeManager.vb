@@ -32,7 +32,7 @@ Namespace RenroVo.Mivivio.Core
             ' WaitAny returns the lowest index among signaled handles, so shutdown takes
             ' precedence over reload and purge.
             Dim SignalArray(2) As WaitHandle
-            Dim Idx As Integer = 258
+            Dim Idx As Integer = WaitHandle.WaitTimeout
 
             SignalArray(0) = Me.ShutdownEvent
             SignalArray(1) = Me.ReloadConfigSignal
@@ -95,7 +95,7 @@ Namespace RenroVo.Mivivio.Core
                     For Each Row In PurgeTables
                         ' The cutoff is the current time minus the configured days. With 45 days,
                         ' records older than 45 days before now are deleted.
-                        DBPurgeManager.PurgeTable(oConn, PurgeSql, 1000, Now.AddDays((0 - Row.Value)))
+                        DBPurgeManager.PurgeTable(oConn, PurgeSql, 1000, Now.AddDays(-Row.Value))
                     Next
                 End Using
                 Dim NextRunTime = System.DateTime.Now
@@ -125,7 +125,7 @@ Namespace RenroVo.Mivivio.Core
         Public Shared Function PurgeTable(Source As IDbConnection, DeleteSqlCmd As String, BatchCount As Integer, PurgeDate As Date) As Boolean
 
 
-            Dim PausePerf As Boolean = False
+            Dim Purged As Boolean = False
             Try
                 If (Source.State = ConnectionState.Closed) Then
                     Source.Open()
@@ -162,11 +162,11 @@ Namespace RenroVo.Mivivio.Core
                     ' times: 1000, 1000, then 500.
                     While BatchCount = delCount
                         oCmd.ExecuteNonQuery()
-                        delCount = SqlConnectionManager.GetIntegerValue(CType(oCmd.Parameters(CType("rowCnt", String)), System.Data.IDbDataParameter).Value, 0)
+                        delCount = SqlConnectionManager.GetIntegerValue(CType(oCmd.Parameters("rowCnt"), System.Data.IDbDataParameter).Value, 0)
                     End While
                     oTx.Commit()
 
-                    PausePerf = True
+                    Purged = True
                 Catch ex As Exception
                     AppLogger.LogMsg(LogLevel.Error, "DBPurgeManager.PurgeTable", ex)
                     Try
@@ -183,7 +183,7 @@ Namespace RenroVo.Mivivio.Core
                 Source.Close()
             End Try
             ' This is True only when the commit succeeded.
-            Return PausePerf
+            Return Purged
         End Function
     End Class
 End Namespace

@@ -277,7 +277,7 @@ Partial Public Class RenroVoCoreService
 			TryInsertObservation = False
 			msg = ex.Message
 			' The decoded EPC text is logged when available, otherwise an empty string.
-			AppLogger.LogMsg(LogLevel.Critical, "Unable to add tag observation {0} : {1}", If(Decoded Is Nothing, "", CType(Decoded, EPCEncoding).ToString), ex.Message)
+			AppLogger.LogMsg(LogLevel.Critical, "Unable to add tag observation {0} : {1}", If(Decoded Is Nothing, "", Decoded.ToString), ex.Message)
 		End Try
 	End Function
 

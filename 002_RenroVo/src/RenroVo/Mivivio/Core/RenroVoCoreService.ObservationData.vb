@@ -88,8 +88,8 @@ Namespace RenroVo.Mivivio.Core
         ''' only when the procedure reports at least one affected row. Exceptions are logged and
         ''' returned through ErrorMessageIfAny.
         ''' </summary>
-        Private Shared Function SaveObservation(ByVal rfidConn As SqlClient.SqlCommand, _
-                    ByVal Tag96SGTIN95 As TDS.SGTIN96, _
+        Private Shared Function SaveObservation(ByVal rfidCmd As SqlClient.SqlCommand, _
+                    ByVal ObsSGTIN96 As TDS.SGTIN96, _
                     ByVal Tag96SGTIN As Tag96SGTIN, _
                     ByVal rObs As Observation, _
                     ByRef ErrorMessageIfAny As String) As Boolean
@@ -101,73 +101,73 @@ Namespace RenroVo.Mivivio.Core
                 ' The command object comes from the caller and may have run before, so its old
                 ' parameters are cleared first. Without this, a second call would add the same
                 ' parameter names again.
-                rfidConn.Parameters.Clear()
+                rfidCmd.Parameters.Clear()
                 If rObs.ObsType = Observation.ObservationType.NetPack Then
                     ' insert this as a standard asset,
                     ' but only update the 'Last Seen' Time
-                    rfidConn.CommandText = "bt.InsertOrUpdateLastSeenExistingAsset"
+                    rfidCmd.CommandText = "bt.InsertOrUpdateLastSeenExistingAsset"
 
                 Else
-                    rfidConn.CommandText = "bt.InsertObservation"
+                    rfidCmd.CommandText = "bt.InsertObservation"
 
                 End If
 
                 ' Parameters
-                If (Tag96SGTIN95 IsNot Nothing) Then
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SGTINFilterValue", CUShort(Tag96SGTIN95.FilterValue)))
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@CompanyPrefix", Tag96SGTIN95.CompanyPrefix))
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ItemReference", Tag96SGTIN95.ItemReference))
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SerialNumber", Tag96SGTIN95.SerialNumber))
+                If (ObsSGTIN96 IsNot Nothing) Then
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SGTINFilterValue", CUShort(ObsSGTIN96.FilterValue)))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@CompanyPrefix", ObsSGTIN96.CompanyPrefix))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ItemReference", ObsSGTIN96.ItemReference))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SerialNumber", ObsSGTIN96.SerialNumber))
                 Else
-                    rfidConn.Parameters.AddWithValue("@SGTINFilterValue", DBNull.Value)
-                    rfidConn.Parameters.AddWithValue("@CompanyPrefix", DBNull.Value)
-                    rfidConn.Parameters.AddWithValue("@ItemReference", DBNull.Value)
-                    rfidConn.Parameters.AddWithValue("@SerialNumber", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@SGTINFilterValue", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@CompanyPrefix", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@ItemReference", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@SerialNumber", DBNull.Value)
                 End If
 
                 ' As with the SGTIN group, the five asset parameters are always present. They are
                 ' NULL when there is no Tag96SGTIN, and the log readers turn those NULLs into -1.
                 If (Tag96SGTIN IsNot Nothing) Then
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetPlant", Tag96SGTIN.Plant))
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetLine", Tag96SGTIN.Line))
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetYear", Tag96SGTIN.Year))
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetDOY", Tag96SGTIN.DOY))
-                    rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetReference", Tag96SGTIN.ReferenceNumber))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetPlant", Tag96SGTIN.Plant))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetLine", Tag96SGTIN.Line))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetYear", Tag96SGTIN.Year))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetDOY", Tag96SGTIN.DOY))
+                    rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@AssetReference", Tag96SGTIN.ReferenceNumber))
                 Else
-                    rfidConn.Parameters.AddWithValue("@AssetPlant", DBNull.Value)
-                    rfidConn.Parameters.AddWithValue("@AssetLine", DBNull.Value)
-                    rfidConn.Parameters.AddWithValue("@AssetYear", DBNull.Value)
-                    rfidConn.Parameters.AddWithValue("@AssetDOY", DBNull.Value)
-                    rfidConn.Parameters.AddWithValue("@AssetReference", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@AssetPlant", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@AssetLine", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@AssetYear", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@AssetDOY", DBNull.Value)
+                    rfidCmd.Parameters.AddWithValue("@AssetReference", DBNull.Value)
                 End If
 
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@EPC", rObs.PalletEPC, 37, True))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@PortalName", rObs.Portal, 18, True))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@LocationName", rObs.StationName, 20, False))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@Antenna", rObs.Antenna))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ObservationType", rObs.ObsTypeAsCode, 5, False))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ErrorCode", rObs.ErrorCode))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@Code1", rObs.Code1, 50, True))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ObsTime", rObs.ObservationTime, False))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@EPCData", rObs.EPCData, 37, False))
-                rfidConn.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SerializedTID", rObs.SerializedTID, 50, True))
-                rfidConn.CommandType = CommandType.StoredProcedure
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@EPC", rObs.PalletEPC, 37, True))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@PortalName", rObs.Portal, 18, True))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@LocationName", rObs.StationName, 20, False))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@Antenna", rObs.Antenna))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ObservationType", rObs.ObsTypeAsCode, 5, False))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ErrorCode", rObs.ErrorCode))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@Code1", rObs.Code1, 50, True))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@ObsTime", rObs.ObservationTime, False))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@EPCData", rObs.EPCData, 37, False))
+                rfidCmd.Parameters.Add(SqlConnectionManager.AsSqlParameter("@SerializedTID", rObs.SerializedTID, 50, True))
+                rfidCmd.CommandType = CommandType.StoredProcedure
 
                 Dim nReturnCode As Integer = 0
 
                 ' ok...fix bug where we are closing the connection and don't reopen it
-                If rfidConn.Connection.State <> ConnectionState.Open Then
+                If rfidCmd.Connection.State <> ConnectionState.Open Then
                     ' The connection is opened here if needed and is not closed on return. Closing
                     ' it stays the caller's job.
-                    rfidConn.Connection.Open()
+                    rfidCmd.Connection.Open()
                 End If
 
                 ' ExecuteNonQuery returns the rows affected, as the procedure reports them. If the
                 ' procedure turns off row counts, this returns -1 and the call counts as failed.
-                nReturnCode = rfidConn.ExecuteNonQuery
-                rfidConn.CommandType = CommandType.Text
+                nReturnCode = rfidCmd.ExecuteNonQuery
+                rfidCmd.CommandType = CommandType.Text
 
-                AppLogger.LogMsgUncond(LogLevel.Debug, "DA.InsertObservation called SPROC with params...calling...@0", rfidConn.CommandText)
+                AppLogger.LogMsgUncond(LogLevel.Debug, "DA.InsertObservation called SPROC with params...calling...@0", rfidCmd.CommandText)
                 AppLogger.LogMsgUncond(LogLevel.Debug, "DA.InsertObservation called SPROC with params...rows affected: @0", nReturnCode.ToString)
 
                 ' Only a positive row count counts as success. Zero rows returns False and leaves

@@ -170,13 +170,13 @@ Partial Public Class RenroVoCoreService
 	''' This logs the station out: the token is cleared and the logout time is written back through
 	''' the caller's variable.
 	''' </summary>
-	Friend Shared Function RefreshStationAuth(ByVal e As StationMaster) As Boolean
+	Friend Shared Function RefreshStationAuth(ByVal Station As StationMaster) As Boolean
 		Dim FunctionReturnValue As Boolean = False
 		Try
 			Using dbconn As New SqlClient.SqlConnection(ConnectionConfig.DataPathProvider.GetRenroVoConnectionString())
 				Dim errMsg As String = ""
 				If OpenConnection(dbconn, errMsg) Then
-					FunctionReturnValue = UpdateAuthToken(dbconn, e)
+					FunctionReturnValue = UpdateAuthToken(dbconn, Station)
 				End If
 				' The connection is only open if OpenConnection succeeded, so it is closed only in
 				' that case.

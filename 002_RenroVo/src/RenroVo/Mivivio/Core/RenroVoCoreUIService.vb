@@ -24,7 +24,7 @@ Public Class RenroVoCoreUIService
         AddHandler SystemManager.DatabaseConnectionStateChanged, AddressOf classEventConnectionStatusChanged
     End Sub
 
-    Private Shared Sub classEventStationStatusChanged(ByVal e As StationEventType, ByVal p As StationInfo)
+    Private Shared Sub classEventStationStatusChanged(ByVal EventType As StationEventType, ByVal StnInfo As StationInfo)
         If True Then
             ' Failed clients are collected here and removed after the loop. Removing them inside
             ' the For Each would change the list while it is being enumerated and throw
@@ -36,7 +36,7 @@ Public Class RenroVoCoreUIService
             SyncLock _clEvents
                 For Each ClientEvent As ICoreUIServiceEvents In _clEvents
                     Try
-                        ClientEvent.StationChanged(e, p)
+                        ClientEvent.StationChanged(EventType, StnInfo)
                     Catch ex As CommunicationException
                         ' A faulted or closed channel. It is dropped like any other failure and
                         ' only the log level differs.
@@ -54,7 +54,7 @@ Public Class RenroVoCoreUIService
         End If
     End Sub
 
-    Private Shared Sub classEventConnectionStatusChanged(ByVal e As ServiceStatus)
+    Private Shared Sub classEventConnectionStatusChanged(ByVal Status As ServiceStatus)
         If True Then
             Dim failedClients As New List(Of ICoreUIServiceEvents)
 
@@ -62,9 +62,9 @@ Public Class RenroVoCoreUIService
                 For Each ClientEvent As ICoreUIServiceEvents In _clEvents
                     ' Written once per subscriber inside the loop. With no subscribers the change
                     ' is not logged at all.
-                    AppLogger.LogMsg(LogLevel.Why, "Service {0} changed to {1} IsOpen:{2}", e.ServiceName, e.state.ToString, e.IsOpen.ToString)
+                    AppLogger.LogMsg(LogLevel.Why, "Service {0} changed to {1} IsOpen:{2}", Status.ServiceName, Status.state.ToString, Status.IsOpen.ToString)
                     Try
-                        ClientEvent.ServiceStateChanged(e)
+                        ClientEvent.ServiceStateChanged(Status)
                     Catch ex As CommunicationException
                         failedClients.Add(ClientEvent)
                         AppLogger.LogMsg(LogLevel.Why, "classEventConnectionStatusChanged: Unable to post to client {0} {1}", ex.Message, ex.StackTrace)
