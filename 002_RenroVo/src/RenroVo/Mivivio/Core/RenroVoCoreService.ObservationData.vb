@@ -196,7 +196,7 @@ Namespace RenroVo.Mivivio.Core
         ''' </summary>
         Private Shared Function LoadObservationLogsById( _
                     ByVal rfidConn As System.Data.SqlClient.SqlConnection, _
-                    ByVal counter As Long, _
+                    ByVal fromRecordId As Long, _
                     ByRef rErrorMessageIfAny As String, _
                     ByRef rObsList As List(Of ObservationLog)) As Boolean
             Dim r As Boolean = False
@@ -205,11 +205,11 @@ Namespace RenroVo.Mivivio.Core
 
             Try
                 Using cmd As SqlCommand = rfidConn.CreateCommand
-                    ' The bound is inclusive, so the row whose RecordId equals counter is returned
+                    ' The bound is inclusive, so the row whose RecordId equals fromRecordId is returned
                     ' again. There is no ORDER BY, so rows come in whatever order the server
                     ' picks.
                     cmd.CommandText = "SELECT RecordId, ObsTime, EPCData, SerializedTID, SGTINFilterValue, CompanyPrefix, ItemReference, SerialNumber, AssetPlant, AssetLine, AssetYear, AssetDOY, AssetReference, LocationName, Antenna, ObservationType, ErrorCode, Code1, PalletEPC FROM dbo.Observation WHERE RecordId >= @recordid"
-                    cmd.Parameters.AddWithValue("@recordid", counter)
+                    cmd.Parameters.AddWithValue("@recordid", fromRecordId)
 
                     Using rdr As SqlDataReader = cmd.ExecuteReader
                         While rdr.Read

@@ -28,26 +28,26 @@ Partial Public Class RenroVoCoreService
     ''' </summary>
     Public Function InternalObservationLog_GetByDate(ByVal AuthToken As String, BeginDte As DateTime, EndDte As DateTime) As CoreObservationLogResponse Implements ICoreService.InternalObservationLog_GetByDate
         Dim Timer As Stopwatch = Stopwatch.StartNew
-        Dim CurrentMethod As String = GetClientAddress()
+        Dim CallerAddress As String = GetClientAddress()
         ' The response starts as UnknownError and only becomes a success through ClearError on the
         ' fully successful path.
         Dim Response As New CoreObservationLogResponse(ErrorCode.UnknownError, GetString(1466))
-        Dim c As StationMaster = Nothing
+        Dim Station As StationMaster = Nothing
         Dim ReturnMessage As String = String.Empty
 
         Using conn As New SqlConnection(GetRenroVoConnectionString())
             If OpenConnection(conn, "") Then
-                c = FetchStation(conn, AuthToken)
+                Station = FetchStation(conn, AuthToken)
 
                 ' FetchStation returning Nothing leaves the response at UnknownError with the
                 ' default message.
-                If c Is Nothing Then
-                ElseIf c.IsError Then
-                    Response.SetError(c.ErrCode, c.ErrMsg)
+                If Station Is Nothing Then
+                ElseIf Station.IsError Then
+                    Response.SetError(Station.ErrCode, Station.ErrMsg)
                 Else
                     ' The transaction event fires before the query runs, so listeners are notified
                     ' even when the lookup fails.
-                    RaiseEvent ClientTransactionReceived(c, GetString(12230))
+                    RaiseEvent ClientTransactionReceived(Station, GetString(12230))
 
                     ' GetObservationLogs fills Response.ObservationLogList in place. A False
                     ' return counts as a database error. True with an empty list is reported as
@@ -65,7 +65,7 @@ Partial Public Class RenroVoCoreService
             End If
         End Using
         Timer.Stop()
-        LogMsg(LogLevel.Information, GetString(12400), CurrentMethod, Timer.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Information, GetString(12400), CallerAddress, Timer.ElapsedMilliseconds.ToString)
 
         Return Response
     End Function
@@ -80,21 +80,21 @@ Partial Public Class RenroVoCoreService
     ''' </summary>
     Friend Shared Function SetStationStatusCore(ByVal AuthToken As String, ByVal Status As StationStatus) As CoreResponse
         Dim Timer As Stopwatch = Stopwatch.StartNew
-        Dim CurrentMethod As String = GetClientAddress()
+        Dim CallerAddress As String = GetClientAddress()
         Dim Response As New CoreResponse(ErrorCode.UnknownError, GetString(1466))
-        Dim c As StationMaster
+        Dim Station As StationMaster
         Using conn As New SqlConnection(GetRenroVoConnectionString())
             If OpenConnection(conn, "") Then
-                c = FetchStation(conn, AuthToken)
+                Station = FetchStation(conn, AuthToken)
 
-                If c Is Nothing Then
-                ElseIf c.IsError Then
-                    Response.SetError(c.ErrCode, c.ErrMsg)
+                If Station Is Nothing Then
+                ElseIf Station.IsError Then
+                    Response.SetError(Station.ErrCode, Station.ErrMsg)
                 Else
                     ' The status is not written here. ClientStatusUpdated handlers receive it, and
                     ' success is reported before they run.
                     Response.ClearError()
-                    RaiseEvent ClientStatusUpdate(c, Status)
+                    RaiseEvent ClientStatusUpdate(Station, Status)
                 End If
             Else
                 Response.SetError(ErrorCode.DatabaseError, GetString(3008))
@@ -110,19 +110,19 @@ Partial Public Class RenroVoCoreService
 
     Public Function NextRefResponse(ByVal AuthToken As String) As NextRefResponse Implements ICoreService.NextRefResponse
         Dim Timer As Stopwatch = Stopwatch.StartNew
-        Dim CurrentMethod As String = GetClientAddress()
+        Dim CallerAddress As String = GetClientAddress()
         Dim Response As New NextRefResponse(ErrorCode.UnknownError, GetString(1466))
-        Dim c As StationMaster = Nothing
+        Dim Station As StationMaster = Nothing
 
         Using conn As New SqlConnection(GetRenroVoConnectionString())
             If OpenConnection(conn, "") Then
-                c = FetchStation(conn, AuthToken)
+                Station = FetchStation(conn, AuthToken)
 
-                If c Is Nothing Then
-                ElseIf c.IsError Then
-                    Response.SetError(c.ErrCode, c.ErrMsg)
+                If Station Is Nothing Then
+                ElseIf Station.IsError Then
+                    Response.SetError(Station.ErrCode, Station.ErrMsg)
                 Else
-                    RaiseEvent ClientTransactionReceived(c, GetString(12494))
+                    RaiseEvent ClientTransactionReceived(Station, GetString(12494))
 
                     ' A reference number below 1 is treated as no reference issued, even when the
                     ' update succeeded.
@@ -139,7 +139,7 @@ Partial Public Class RenroVoCoreService
             End If
         End Using
         Timer.Stop()
-        LogMsg(LogLevel.Information, GetString(12642), CurrentMethod, Timer.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Information, GetString(12642), CallerAddress, Timer.ElapsedMilliseconds.ToString)
 
         Return Response
     End Function
@@ -154,7 +154,7 @@ Partial Public Class RenroVoCoreService
     Friend Shared Function GetAntennaMasterCore(ByVal AuthToken As String, ByVal AntennaId As Integer) As AntennaMaster
         LogMsg(LogLevel.Information, GetString(12698), AntennaId.ToString)
         Dim Timer As Stopwatch = Stopwatch.StartNew
-        Dim CurrentMethod As String = GetClientAddress()
+        Dim CallerAddress As String = GetClientAddress()
         Dim Response As New AntennaMaster(ErrorCode.UnknownError, GetString(1466))
         Dim Master As StationMaster = Nothing
         Dim FoundOne As Boolean = False
@@ -195,7 +195,7 @@ Partial Public Class RenroVoCoreService
         End Using
 
         Timer.Stop()
-        LogMsg(LogLevel.Information, GetString(13212), CurrentMethod, Timer.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Information, GetString(13212), CallerAddress, Timer.ElapsedMilliseconds.ToString)
 
         Return Response
     End Function
@@ -207,20 +207,20 @@ Partial Public Class RenroVoCoreService
     ''' </summary>
     Public Function GetStationActivity(ByVal AuthToken As String, Station As String) As RFIDTagReadInfoResponse Implements ICoreService.GetStationActivity
         Dim Timer As Stopwatch = Stopwatch.StartNew
-        Dim CurrentMethod As String = GetClientAddress()
+        Dim CallerAddress As String = GetClientAddress()
         Dim Response As New RFIDTagReadInfoResponse(ErrorCode.UnknownError, GetString(1466))
-        Dim c As StationMaster = Nothing
+        Dim Caller As StationMaster = Nothing
         Dim FoundOne As Boolean = False
 
         Using conn As New SqlConnection(GetRenroVoConnectionString())
             If OpenConnection(conn, "") Then
-                c = FetchStation(conn, AuthToken)
+                Caller = FetchStation(conn, AuthToken)
 
-                If c Is Nothing Then
-                ElseIf c.IsError Then
-                    Response.SetError(c.ErrCode, c.ErrMsg)
+                If Caller Is Nothing Then
+                ElseIf Caller.IsError Then
+                    Response.SetError(Caller.ErrCode, Caller.ErrMsg)
                 Else
-                    RaiseEvent ClientTransactionReceived(c, GetString(13262))
+                    RaiseEvent ClientTransactionReceived(Caller, GetString(13262))
 
                     FoundOne = LoadTagReads(conn, Station, Response.RFIDTagReadInfoList)
                     LogMsg(LogLevel.Information, GetString(13314), Response.RFIDTagReadInfoList.Count.ToString, FoundOne.ToString)
@@ -240,7 +240,7 @@ Partial Public Class RenroVoCoreService
             End If
         End Using
         Timer.Stop()
-        LogMsg(LogLevel.Information, GetString(13610), CurrentMethod, Timer.ElapsedMilliseconds.ToString)
+        LogMsg(LogLevel.Information, GetString(13610), CallerAddress, Timer.ElapsedMilliseconds.ToString)
 
         Return Response
     End Function
