@@ -17,17 +17,17 @@ Friend Module AppDataLocator
     ''' </summary>
     Friend Function GetAppDataPath() As String
 
-        Static m_logBasePath As String = Nothing
+        Static appDataPath As String = Nothing
 
-        If m_logBasePath Is Nothing Then
+        If appDataPath Is Nothing Then
 
-            m_logBasePath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-            m_logBasePath = IO.Path.Combine(m_logBasePath, My.Application.Info.CompanyName.Trim(Path.GetInvalidPathChars))
-            m_logBasePath = IO.Path.Combine(m_logBasePath, My.Application.Info.ProductName.Trim(Path.GetInvalidPathChars))
+            appDataPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+            appDataPath = IO.Path.Combine(appDataPath, My.Application.Info.CompanyName.Trim(Path.GetInvalidPathChars))
+            appDataPath = IO.Path.Combine(appDataPath, My.Application.Info.ProductName.Trim(Path.GetInvalidPathChars))
 
         End If
 
-        Return m_logBasePath
+        Return appDataPath
 
     End Function
 

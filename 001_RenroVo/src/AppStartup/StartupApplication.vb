@@ -84,24 +84,16 @@ Friend Class StartupApplication
 
     Protected Overrides Function OnInitialize(ByVal commandLineArgs As System.Collections.ObjectModel.ReadOnlyCollection(Of String)) As Boolean
 
-        Dim ret As Boolean
-
         Thread.CurrentThread.Name = "Core UI"
         ' Mask 1 pins the whole process to the first processor.
         Diagnostics.Process.GetCurrentProcess.ProcessorAffinity = New IntPtr(1)
-        ret = MyBase.OnInitialize(commandLineArgs)
-
-        Return ret
+        Return MyBase.OnInitialize(commandLineArgs)
 
     End Function
 
     Protected Overrides Function OnStartup(ByVal e As Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) As Boolean
 
-        Dim ret As Boolean
-
-        ret = MyBase.OnStartup(e)
-
-        Return ret
+        Return MyBase.OnStartup(e)
 
 
     End Function

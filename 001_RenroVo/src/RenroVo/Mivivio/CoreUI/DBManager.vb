@@ -45,7 +45,7 @@ Public Class DBManager
     End Function
 
 
-    Public Shared Function UpdateStation(ByVal StnInfo As StationMaster) As Boolean
+    Public Shared Function UpdateStation(ByVal StnMaster As StationMaster) As Boolean
 
         Dim cuic As CoreUIClient = Nothing
         Dim ret As Boolean = False
@@ -53,7 +53,7 @@ Public Class DBManager
         Try
 
             cuic = New CoreUIClient(instanceContext, App.Configuration.CoreEndpointName)
-            ret = cuic.UpdateStation(StnInfo)
+            ret = cuic.UpdateStation(StnMaster)
 
             cuic.Close()
 
@@ -71,7 +71,7 @@ Public Class DBManager
     End Function
 
 
-    Private Shared Function InsertStation(ByVal StnInfo As StationMaster) As Boolean
+    Private Shared Function InsertStation(ByVal StnMaster As StationMaster) As Boolean
 
         Dim ret As Boolean = False
         Dim cuic As CoreUIClient = Nothing
@@ -79,7 +79,7 @@ Public Class DBManager
         Try
 
             cuic = New CoreUIClient(instanceContext, App.Configuration.CoreEndpointName)
-            ret = cuic.InsertStation(StnInfo)
+            ret = cuic.InsertStation(StnMaster)
 
             cuic.Close()
 
@@ -122,9 +122,9 @@ Public Class DBManager
     ''' <summary>
     ''' InsertStation is private, so this is the public way to add a station.
     ''' </summary>
-    Public Shared Function AddStation(ByVal StnInfo As StationMaster, ByVal SeqNum As Integer) As Boolean
+    Public Shared Function AddStation(ByVal StnMaster As StationMaster, ByVal SeqNum As Integer) As Boolean
 
-        Return InsertStation(StnInfo)
+        Return InsertStation(StnMaster)
 
     End Function
 
