@@ -205,9 +205,9 @@ Namespace RenroVo.Mivivio.Core
 
             Try
                 Using cmd As SqlCommand = rfidConn.CreateCommand
-                    ' The bound is inclusive, so the row whose RecordId equals fromRecordId is returned
-                    ' again. There is no ORDER BY, so rows come in whatever order the server
-                    ' picks.
+                    ' The bound is inclusive, so the row whose RecordId equals fromRecordId is
+                    ' returned again. There is no ORDER BY, so rows come in whatever order the
+                    ' server picks.
                     cmd.CommandText = "SELECT RecordId, ObsTime, EPCData, SerializedTID, SGTINFilterValue, CompanyPrefix, ItemReference, SerialNumber, AssetPlant, AssetLine, AssetYear, AssetDOY, AssetReference, LocationName, Antenna, ObservationType, ErrorCode, Code1, PalletEPC FROM dbo.Observation WHERE RecordId >= @recordid"
                     cmd.Parameters.AddWithValue("@recordid", fromRecordId)
 

@@ -76,8 +76,8 @@ Namespace RenroVo.Mivivio.Core
         ''' </summary>
         Private Shared Function TryLoadPallets(conn As SqlConnection, BoxId As Integer, ByRef msg As String, ByRef pallets As System.Collections.Generic.List(Of Pallet)) As Boolean
             Dim res As Boolean = False
-            ' pallets is always replaced with a new list, even when the query fails, so callers never
-            ' see stale entries.
+            ' pallets is always replaced with a new list, even when the query fails, so callers
+            ' never see stale entries.
             pallets = New System.Collections.Generic.List(Of Pallet)
             Try
                 Using cmd As SqlCommand = conn.CreateCommand
